@@ -1,0 +1,6 @@
+' Stand-in for the Pondi service (placeholder until its stand-in is written).
+Public Class PondiStub
+    Public Function Handle(request As StubRequest) As StubResponse
+        Return StubResponse.Text(404, "not implemented: " & request.Path)
+    End Function
+End Class
