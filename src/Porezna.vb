@@ -176,6 +176,7 @@ Public Class Porezna
         ' string into bytes.
         request.ContentType = "text/xml; charset=utf-8;"
         request.Method = "POST"
+        request.Timeout = _requestTimeout
 
         'add SOAP document
         Dim soapDocument As New XmlDocument
@@ -337,6 +338,7 @@ Public Class Porezna
         Dim request As HttpWebRequest = WebRequest.Create(url)
         request.ContentType = "text/xml; charset=utf-8;"
         request.Method = "POST"
+        request.Timeout = _requestTimeout
 
         'add SOAP document
         Dim soapDocument As New XmlDocument
@@ -476,6 +478,7 @@ Public Class Porezna
         Dim request As HttpWebRequest = WebRequest.Create(url)
         request.ContentType = "text/xml; charset=utf-8;"
         request.Method = "POST"
+        request.Timeout = _requestTimeout
 
         'add SOAP document
         Dim soapDocument As New XmlDocument
@@ -608,6 +611,7 @@ Public Class Porezna
         Dim request As HttpWebRequest = WebRequest.Create(url)
         request.ContentType = "text/xml; charset=utf-8;"
         request.Method = "POST"
+        request.Timeout = _requestTimeout
 
         'add SOAP document
         Dim soapDocument As New XmlDocument
