@@ -132,7 +132,9 @@ Public Class PondiStub
         Dim status = CStr(body("status"))
         If String.IsNullOrEmpty(status) Then Return Fail(400, "status is required.")
         Dim changedOn As DateTime
-        If Not DateTime.TryParse(CStr(body("changedOn")), CultureInfo.InvariantCulture, DateTimeStyles.None, changedOn) Then
+        If body("changedOn")?.Type = JTokenType.Date Then
+            changedOn = body("changedOn").Value(Of DateTime)()
+        ElseIf Not DateTime.TryParse(CStr(body("changedOn")), CultureInfo.InvariantCulture, DateTimeStyles.None, changedOn) Then
             Return Fail(400, "changedOn is required as a date and time.")
         End If
         d.Status = status
