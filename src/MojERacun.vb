@@ -1362,7 +1362,7 @@ Public Class MojERacun
             ' communication error.
             Dim fromDate As Date = Date.ParseExact(dateOfFiscalization, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
             Dim date_formated As String = fromDate.ToString("yyyy-MM-dd")
-            postBody.Add(New JProperty("dateOfFiscalization", dateOfFiscalization))
+            postBody.Add(New JProperty("dateOfFiscalization", date_formated))
             postBody.Add(New JProperty("InternalMark", internalMark))
             ' fromDate and date_formated are reused for each date. Every reassignment must
             ' come before the Add that reads it, or the previous date would be sent.
@@ -1666,7 +1666,7 @@ Public Class MojERacun
             ' fiscalization date before the request is sent.
             Dim fromDate As Date = Date.ParseExact(dateOfFiscalization, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
             Dim date_formated As String = fromDate.ToString("yyyy-MM-dd")
-            postBody.Add(New JProperty("dateOfFiscalization", dateOfFiscalization))
+            postBody.Add(New JProperty("dateOfFiscalization", date_formated))
             postBody.Add(New JProperty("InternalMark", internalMark))
             fromDate = Date.ParseExact(issueDate, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
             date_formated = fromDate.ToString("yyyy-MM-dd")
