@@ -242,6 +242,7 @@ Public Class Fina
         ' HTTP Headers
         httpRequest.ContentType = "text/xml; charset=utf-8;"
         httpRequest.Method = "POST"
+        httpRequest.Timeout = _requestTimeout
         httpRequest.Headers.Add("SOAPAction", "http://fina.hr/eracun/b2b/Echo")
 
         ' Certificate
@@ -419,6 +420,7 @@ Public Class Fina
         ' HTTP Headers
         httpRequest.ContentType = "text/xml; charset=utf-8;"
         httpRequest.Method = "POST"
+        httpRequest.Timeout = _requestTimeout
         httpRequest.Headers.Add("SOAPAction", "http://fina.hr/eracun/b2b/SendB2BOutgoingInvoice")
 
         ' Certificate
@@ -657,6 +659,7 @@ Public Class Fina
         ' HTTP Headers
         httpRequest.ContentType = "text/xml; charset=utf-8;"
         httpRequest.Method = "POST"
+        httpRequest.Timeout = _requestTimeout
         ' This SOAPAction uses the b2g path, although the address is the same SendB2B endpoint as
         ' the plain send.
         httpRequest.Headers.Add("SOAPAction", "http://fina.hr/eracun/b2g/SendB2BOutgoingInvoiceReporting")
@@ -694,7 +697,7 @@ Public Class Fina
         ' placed before the invoice element appended below.
         If Not String.IsNullOrEmpty(additionalBuyerID) Then
             Dim parentElement = CType(xmlRequest.GetElementsByTagName("ns3:B2BOutgoingInvoiceEnvelope").Item(0), XmlElement)
-            Dim additionalBuyerIDElement = xmlRequest.CreateElement("ns3", "AdditionalBuyerID", "http://fina.hr/eracun/b2b/pki/SendB2BOutgoingInvoice/v0.1")
+            Dim additionalBuyerIDElement = xmlRequest.CreateElement("ns3", "AdditionalBuyerID", "http://fina.hr/eracun/b2b/pki/SendB2BOutgoingInvoiceReporting/v0.1")
             additionalBuyerIDElement.InnerText = "HR99:" & additionalBuyerID
             ' Dodavanje u XML dokument
             parentElement.AppendChild(additionalBuyerIDElement)
@@ -888,6 +891,7 @@ Public Class Fina
         ' HTTP Headers
         httpRequest.ContentType = "text/xml; charset=utf-8;"
         httpRequest.Method = "POST"
+        httpRequest.Timeout = _requestTimeout
         httpRequest.Headers.Add("SOAPAction", "http://fina.hr/eracun/b2b/GetB2BOutgoingInvoiceStatus")
 
         ' Certificate
@@ -1043,6 +1047,7 @@ Public Class Fina
         ' HTTP Headers
         httpRequest.ContentType = "text/xml; charset=utf-8;"
         httpRequest.Method = "POST"
+        httpRequest.Timeout = _requestTimeout
         httpRequest.Headers.Add("SOAPAction", "http://fina.hr/eracun/b2b/EchoBuyer")
 
         ' Certificate
@@ -1213,6 +1218,7 @@ Public Class Fina
         ' HTTP Headers
         httpRequest.ContentType = "text/xml; charset=utf-8;"
         httpRequest.Method = "POST"
+        httpRequest.Timeout = _requestTimeout
         httpRequest.Headers.Add("SOAPAction", "http://fina.hr/eracun/b2b/GetB2BIncomingInvoiceList")
 
         ' Certificate
@@ -1407,6 +1413,7 @@ Public Class Fina
         ' HTTP Headers
         httpRequest.ContentType = "text/xml; charset=utf-8;"
         httpRequest.Method = "POST"
+        httpRequest.Timeout = _requestTimeout
         httpRequest.Headers.Add("SOAPAction", "http://fina.hr/eracun/b2b/GetB2BIncomingInvoice")
 
         ' Certificate
@@ -1572,6 +1579,7 @@ Public Class Fina
         ' HTTP Headers
         httpRequest.ContentType = "text/xml; charset=utf-8;"
         httpRequest.Method = "POST"
+        httpRequest.Timeout = _requestTimeout
         httpRequest.Headers.Add("SOAPAction", "http://fina.hr/eracun/b2b/ChangeB2BIncomingInvoiceStatus")
 
         ' Certificate
@@ -1761,6 +1769,7 @@ Public Class Fina
         ' HTTP Headers
         httpRequest.ContentType = "text/xml; charset=utf-8;"
         httpRequest.Method = "POST"
+        httpRequest.Timeout = _requestTimeout
         httpRequest.Headers.Add("SOAPAction", "http://fina.hr/eracun/b2b/GetB2BOutgoingInvoiceList")
 
         ' Certificate
@@ -1950,6 +1959,7 @@ Public Class Fina
         ' HTTP Headers
         httpRequest.ContentType = "text/xml; charset=utf-8;"
         httpRequest.Method = "POST"
+        httpRequest.Timeout = _requestTimeout
         httpRequest.Headers.Add("SOAPAction", "http://fina.hr/eracun/b2b/GetB2BOutgoingInvoice")
 
         ' Certificate
@@ -2145,6 +2155,7 @@ Public Class Fina
         ' HTTP Headers
         httpRequest.ContentType = "text/xml; charset=utf-8;"
         httpRequest.Method = "POST"
+        httpRequest.Timeout = _requestTimeout
         httpRequest.Headers.Add("SOAPAction", "http://fina.hr/eracun/b2b/ChangeB2BOutgoingInvoiceStatus")
 
         ' Certificate
@@ -2348,6 +2359,7 @@ Public Class Fina
         ' HTTP Headers
         httpRequest.ContentType = "text/xml; charset=utf-8;"
         httpRequest.Method = "POST"
+        httpRequest.Timeout = _requestTimeout
         httpRequest.Headers.Add("SOAPAction", "http://fina.hr/eracun/b2b/GetReceiverList")
 
         ' Certificate
@@ -2516,6 +2528,7 @@ Public Class Fina
         ' HTTP Headers
         httpRequest.ContentType = "text/xml; charset=utf-8;"
         httpRequest.Method = "POST"
+        httpRequest.Timeout = _requestTimeout
         httpRequest.Headers.Add("SOAPAction", "http://fina.hr/eracun/b2b/GetB2BIncomingInvoiceFiskStatus")
 
         ' Certificate
@@ -2633,7 +2646,7 @@ Public Class Fina
 
     ''' <summary>
     ''' Asks for the FiskStatus of a sent invoice by InvoiceID, with the company ID as SupplierID.
-    ''' Returns True when B2BOutgoingInvoiceFiskStatus is present in the namespace checked below.
+    ''' Returns True when B2BOutgoingInvoiceFiskStatus is present.
     ''' </summary>
     Public Function GetB2BOutgoingInvoiceFiskStatus(invoiceID As String) As Boolean
 
@@ -2677,6 +2690,7 @@ Public Class Fina
         ' HTTP Headers
         httpRequest.ContentType = "text/xml; charset=utf-8;"
         httpRequest.Method = "POST"
+        httpRequest.Timeout = _requestTimeout
         httpRequest.Headers.Add("SOAPAction", "http://fina.hr/eracun/b2b/GetB2BOutgoingInvoiceFiskStatus")
 
         ' Certificate
@@ -2746,7 +2760,7 @@ Public Class Fina
             xmlResponse.LoadXml(_serviceResponseRaw)
 
             ' Obrada rezultata
-            If xmlResponse.GetElementsByTagName("B2BOutgoingInvoiceFiskStatus", "http://fina.hr/eracun/b2b/sync/GetB2BOutgoingInvoice/v0.1").Count <> 0 Then
+            If xmlResponse.GetElementsByTagName("B2BOutgoingInvoiceFiskStatus", "http://fina.hr/eracun/b2b/sync/GetB2BOutgoingInvoiceFiskStatus/v0.1").Count <> 0 Then
                 Return True
             End If
 
