@@ -17,7 +17,9 @@ Module Program
             .Password = "nabava-lozinka", .CompanyId = "22222222226", .SoftwareId = "Test-002"}
 
         ' 1. The seller sends the invoice; the reply carries the document's ElectronicId.
-        Dim invoiceXml = File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "invoice.xml"))
+        ' An invoice number may be sent once, so each run numbers the sample anew.
+        Dim invoiceXml = File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "invoice.xml")) _
+            .Replace("<cbc:ID>1-1-1</cbc:ID>", "<cbc:ID>" & DateTime.Now.ToString("HHmmss") & "-1-1</cbc:ID>")
         If seller.Send(invoiceXml) <> "True" Then
             Console.WriteLine("Send: " & seller.ErrorMessage)
             Return
