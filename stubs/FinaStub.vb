@@ -221,7 +221,7 @@ Public Class FinaStub
         If ubl.RootName & "Envelope" <> invoiceNode.LocalName Then Throw New BusinessException(invoiceNode.LocalName & " sadrži dokument " & ubl.RootName & ".")
         If ubl.SupplierOib <> supplierOib Then Throw New BusinessException("Dobavljač u dokumentu (" & ubl.SupplierOib & ") nije pošiljatelj " & supplierOib & ".")
         If "9934:" & ubl.BuyerOib <> buyerId Then Throw New BusinessException("Kupac u dokumentu (" & ubl.BuyerOib & ") nije BuyerID " & buyerId & ".")
-        Dim year = If(ubl.IssueDate IsNot Nothing AndAlso ubl.IssueDate.Length >= 4, ubl.IssueDate.Substring(0, 4), "")
+        Dim year = ubl.Year
         If _invoices.Any(Function(i) i.SupplierOib = supplierOib AndAlso i.SupplierInvoiceID = supplierInvoiceId AndAlso i.Year = year) Then
             Throw New BusinessException("Račun " & supplierInvoiceId & "/" & year & " je već poslan.")
         End If

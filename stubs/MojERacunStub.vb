@@ -101,7 +101,7 @@ Public Class MojERacunStub
         If String.IsNullOrEmpty(ubl.BuyerOib) OrElse Not Participants.IsRegistered(ubl.BuyerOib) Then
             Fail(400, "Primatelj " & ubl.BuyerOib & " nije registriran za primanje e-računa.")
         End If
-        If _docs.Any(Function(d) d.Ubl.SupplierOib = oib AndAlso d.Ubl.Number = ubl.Number AndAlso Year(d.Ubl) = Year(ubl)) Then
+        If _docs.Any(Function(d) d.Ubl.SupplierOib = oib AndAlso d.Ubl.Number = ubl.Number AndAlso d.Ubl.Year = ubl.Year) Then
             Fail(400, "Dokument broj " & ubl.Number & " već je poslan.")
         End If
         Dim doc As New Doc With {.Id = NewId(), .Ubl = ubl, .SentAt = DateTime.Now}
@@ -334,7 +334,7 @@ Public Class MojERacunStub
         Dim invoiceYear = Given(body, "InvoiceYear"), number = Given(body, "InvoiceNumber")
         If id IsNot Nothing Then docs = docs.Where(Function(d) CStr(d.Id) = id)
         If status IsNot Nothing Then docs = docs.Where(Function(d) statusOf(d).HasValue AndAlso CStr(statusOf(d).Value) = status)
-        If invoiceYear IsNot Nothing Then docs = docs.Where(Function(d) CStr(Year(d.Ubl)) = invoiceYear)
+        If invoiceYear IsNot Nothing Then docs = docs.Where(Function(d) d.Ubl.Year = invoiceYear)
         If number IsNot Nothing Then docs = docs.Where(Function(d) d.Ubl.Number = number)
         If Given(body, "From") IsNot Nothing Then
             Dim limit = ParseDate(Given(body, "From"), "From")
@@ -376,12 +376,6 @@ Public Class MojERacunStub
 
     Private Shared Function DocumentTypeId(ubl As UblDocument) As Integer
         Return If(ubl.RootName = "CreditNote", 2, 1)
-    End Function
-
-    Private Shared Function Year(ubl As UblDocument) As Integer
-        Dim day As DateTime
-        DateTime.TryParseExact(ubl.IssueDate, "yyyy-MM-dd", CultureInfo.InvariantCulture, DateTimeStyles.None, day)
-        Return day.Year
     End Function
 
     Private Shared Function Stamp(moment As DateTime?) As String

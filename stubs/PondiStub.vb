@@ -85,7 +85,7 @@ Public Class PondiStub
         Dim ubl = UblDocument.Parse(xml)
         If ubl.SupplierOib <> oib Then Return Fail(403, "The supplier " & ubl.SupplierOib & " is not the company of this API key.")
         If Not Participants.IsRegistered(ubl.BuyerOib) Then Return Fail(400, "The buyer " & ubl.BuyerOib & " is not a registered participant.")
-        If _documents.Any(Function(d) d.Ubl.SupplierOib = oib AndAlso d.Ubl.Number = ubl.Number AndAlso YearOf(d.Ubl) = YearOf(ubl)) Then
+        If _documents.Any(Function(d) d.Ubl.SupplierOib = oib AndAlso d.Ubl.Number = ubl.Number AndAlso d.Ubl.Year = ubl.Year) Then
             Return Fail(409, "Document " & ubl.Number & " was already sent.")
         End If
         Dim doc As New StoredDocument With {.Id = Guid.NewGuid().ToString(), .Ubl = ubl, .SoftwareId = CStr(body("softwareId")), .Sent = DateTime.Now}
@@ -255,10 +255,6 @@ Public Class PondiStub
     Private Shared Function StripVat(value As String) As String
         If value IsNot Nothing AndAlso value.StartsWith("HR", StringComparison.OrdinalIgnoreCase) Then Return value.Substring(2)
         Return value
-    End Function
-
-    Private Shared Function YearOf(ubl As UblDocument) As String
-        Return If(ubl.IssueDate, "").Split("-"c)(0)
     End Function
 
     ''' <summary>Parses an optional date in the given form; an absent value gives the fallback.</summary>

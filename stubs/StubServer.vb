@@ -159,6 +159,13 @@ Public Class UblDocument
     Public Property BuyerOib As String
     Public Property Amount As Decimal
 
+    ''' <summary>The year of the issue date (yyyy-MM-dd); "" when there is none.</summary>
+    Public ReadOnly Property Year As String
+        Get
+            Return If(IssueDate, "").Split("-"c)(0)
+        End Get
+    End Property
+
     ''' <summary>Parses the document; throws when it is not well-formed XML.</summary>
     Public Shared Function Parse(xml As String) As UblDocument
         Dim doc As New XmlDocument With {.PreserveWhitespace = True}
