@@ -292,7 +292,11 @@ Public Class Porezna
 
                 'parse response
                 Dim responseXml As New XmlDocument()
-                responseXml.LoadXml(_serviceResponseRaw)
+                Try
+                    responseXml.LoadXml(_serviceResponseRaw)
+                Catch exParse As XmlException
+                    ' a body that is not XML, such as a gateway's error page, keeps the generic message
+                End Try
 
                 If responseXml.GetElementsByTagName("fis:greska").Count > 0 Then
                     Dim responseSifra As String = responseXml.GetElementsByTagName("fis:sifra").Item(0).InnerText
@@ -434,7 +438,11 @@ Public Class Porezna
 
                 'parse response
                 Dim responseXml As New XmlDocument()
-                responseXml.LoadXml(_serviceResponseRaw)
+                Try
+                    responseXml.LoadXml(_serviceResponseRaw)
+                Catch exParse As XmlException
+                    ' a body that is not XML, such as a gateway's error page, keeps the generic message
+                End Try
 
                 ' Error replies carried by a WebException use the same eizv prefix as normal
                 ' replies.
@@ -569,7 +577,11 @@ Public Class Porezna
 
                 'parse response
                 Dim responseXml As New XmlDocument()
-                responseXml.LoadXml(_serviceResponseRaw)
+                Try
+                    responseXml.LoadXml(_serviceResponseRaw)
+                Catch exParse As XmlException
+                    ' a body that is not XML, such as a gateway's error page, keeps the generic message
+                End Try
 
                 If responseXml.GetElementsByTagName("eizv:greska").Count > 0 Then
                     Dim responseSifra As String = responseXml.GetElementsByTagName("eizv:sifra").Item(0).InnerText
@@ -702,7 +714,11 @@ Public Class Porezna
 
                 'parse response
                 Dim responseXml As New XmlDocument()
-                responseXml.LoadXml(_serviceResponseRaw)
+                Try
+                    responseXml.LoadXml(_serviceResponseRaw)
+                Catch exParse As XmlException
+                    ' a body that is not XML, such as a gateway's error page, keeps the generic message
+                End Try
 
                 If responseXml.GetElementsByTagName("eizv:greska").Count > 0 Then
                     Dim responseSifra As String = responseXml.GetElementsByTagName("eizv:sifra").Item(0).InnerText

@@ -93,4 +93,22 @@ Public Class PoreznaTests
         Assert.True(client.EvidentirajERacun(xml), client.ErrorMessage)
     End Sub
 
+    <Fact>
+    Public Sub ErrorReplyThatIsNotXml_ReturnsFalseWithTheCommunicationError()
+        Dim jobs As New Dictionary(Of String, Func(Of Porezna, String, Boolean)) From {
+            {"EvidentirajERacun", Function(c, x) c.EvidentirajERacun(x)},
+            {"EvidentirajNaplatu", Function(c, x) c.EvidentirajNaplatu(x)},
+            {"EvidentirajOdbijanje", Function(c, x) c.EvidentirajOdbijanje(x)},
+            {"EvidentirajIsporukuZaKojuNijeIzdanERacun", Function(c, x) c.EvidentirajIsporukuZaKojuNijeIzdanERacun(x)}}
+        For Each job In jobs
+            ' A wrong service path: the server answers 404 with a plain-text page.
+            Dim number As String = Nothing
+            Dim client = NewClient()
+            client.ServiceUrl = _fixture.Server.BaseUrl & "nepostoji/"
+            Assert.False(job.Value(client, Sample(job.Key, number)))
+            Assert.Equal("GREŠKA: Došlo je do greške u komunikaciji!", client.ErrorMessage)
+            Assert.Equal("unknown service nepostoji", client.ServiceResponseRaw)
+        Next
+    End Sub
+
 End Class
