@@ -25,9 +25,9 @@ Public Class SignedXmlWithId
 
             ' WCF generates the wsu:Id
             manager.AddNamespace("wsu", "http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-wssecurity-utility-1.0.xsd")
-            ' The id is placed inside double quotes in the XPath expression, so ids must not
-            ' contain a double quote. SelectSingleNode returns the first match in document order.
-            idElem = TryCast(doc.SelectSingleNode("//*[@wsu:Id=""" & id & """]", manager), XmlElement)
+            ' The id is compared as a value, not written into the XPath expression, so any id is
+            ' taken literally. The first match in document order wins.
+            idElem = doc.SelectNodes("//*[@wsu:Id]", manager).OfType(Of XmlElement)().FirstOrDefault(Function(e) e.GetAttribute("Id", manager.LookupNamespace("wsu")) = id)
         End If
 
         ' fallback for elements whose id attribute is in the eIzvjestavanje namespace
@@ -36,7 +36,7 @@ Public Class SignedXmlWithId
 
             ' Fiskalizacija generates the "id" attribute in eiz:dokument instead of wsu:Id declaration
             manager.AddNamespace("eiz", "http://www.porezna-uprava.gov.hr/fin/2024/types/eIzvjestavanje")
-            idElem = TryCast(doc.SelectSingleNode("//*[@eiz:id=""" & id & """]", manager), XmlElement)
+            idElem = doc.SelectNodes("//*[@eiz:id]", manager).OfType(Of XmlElement)().FirstOrDefault(Function(e) e.GetAttribute("id", manager.LookupNamespace("eiz")) = id)
         End If
 
         ' fallback for elements whose id attribute is in the eFiskalizacija namespace
@@ -45,7 +45,7 @@ Public Class SignedXmlWithId
 
             ' Fiskalizacija generates the "id" attribute in efis:Racun instead of wsu:Id declaration
             manager.AddNamespace("efis", "http://www.porezna-uprava.gov.hr/fin/2024/types/eFiskalizacija")
-            idElem = TryCast(doc.SelectSingleNode("//*[@efis:id=""" & id & """]", manager), XmlElement)
+            idElem = doc.SelectNodes("//*[@efis:id]", manager).OfType(Of XmlElement)().FirstOrDefault(Function(e) e.GetAttribute("id", manager.LookupNamespace("efis")) = id)
         End If
 
         Return idElem

@@ -48,3 +48,19 @@ Public Class JsonToolsTests
     End Sub
 
 End Class
+
+Public Class SignedXmlWithIdTests
+
+    <Fact>
+    Public Sub GetIdElement_TakesTheIdLiterally()
+        Dim doc As New Xml.XmlDocument()
+        doc.LoadXml("<r xmlns:wsu=""http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-wssecurity-utility-1.0.xsd"" " &
+                    "xmlns:efis=""http://www.porezna-uprava.gov.hr/fin/2024/types/eFiskalizacija"">" &
+                    "<a wsu:Id=""x""/><b wsu:Id=""naziv &quot;R-1&quot;""/><c efis:id=""y""/></r>")
+        Dim signedXml As New SignedXmlWithId(doc)
+        Assert.Equal("b", signedXml.GetIdElement(doc, "naziv ""R-1""").Name)
+        Assert.Equal("c", signedXml.GetIdElement(doc, "y").Name)
+        Assert.Null(signedXml.GetIdElement(doc, "z"))
+    End Sub
+
+End Class
