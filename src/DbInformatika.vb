@@ -155,7 +155,7 @@ Public Class DbInformatika
     ''' <returns>
     ''' True/False
     ''' </returns>
-    Public Function Token(ByVal username As String, ByVal password As String) As String
+    Public Function Token(ByVal username As String, ByVal password As String) As Boolean
         ' url servisa je definiran u klasi uz mogućnost izmjene ServiceUrl property-a
         Dim localServiceUrl As String = _serviceUrl + "Token"
 
