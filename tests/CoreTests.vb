@@ -20,6 +20,12 @@ Public Class UblSignerTests
             Try
                 Assert.True(signer.ValidateUblSignature(signed))
                 Assert.False(signer.ValidateUblSignature(signed.Replace(">125.00<", ">999.00<")))
+
+                ' An invoice signed as it was indented, here by the library's own enveloped signature.
+                Dim indented As New Xml.XmlDocument() With {.PreserveWhitespace = True}
+                indented.LoadXml(Invoice("UBL-1/1/2").Replace("<Invoice ", "<Invoice Id=""ID-11FA8823-14DA-4B71-96B0-EDF501E9435F"" "))
+                Call New Porezna().CreateRequestSignature(indented, certificate, indented.DocumentElement)
+                Assert.True(signer.ValidateUblSignature(indented.OuterXml))
             Finally
                 store.Remove(publicOnly)
             End Try

@@ -207,7 +207,8 @@ Public Class UBLSigner
     ''' <param name="xml">String containing a Fina signed UBL XML document</param>
     ''' <returns>True if the signature is valid and false otherwise</returns>
     Public Function ValidateUblSignature(xml As String) As Boolean
-        Dim doc As New XmlDocument()
+        ' Whitespace is kept: the signer hashed the document as it was laid out.
+        Dim doc As New XmlDocument() With {.PreserveWhitespace = True}
         doc.LoadXml(xml)
         Dim signedXml As New SignedXmlWithId(doc)
         ' Find the "Signature" node.
