@@ -157,7 +157,7 @@ Public Class PoreznaStub
                 If found IsNot Nothing Then Exit For
                 Dim manager As New XmlNamespaceManager(doc.NameTable)
                 manager.AddNamespace(pair.Item1, pair.Item2)
-                found = TryCast(doc.SelectSingleNode("//*[@" & pair.Item1 & ":" & pair.Item3 & "=""" & id & """]", manager), XmlElement)
+                found = doc.SelectNodes("//*[@" & pair.Item1 & ":" & pair.Item3 & "]", manager).OfType(Of XmlElement)().FirstOrDefault(Function(e) e.GetAttribute(pair.Item3, pair.Item2) = id)
             Next
             Return found
         End Function
