@@ -65,8 +65,8 @@ Public Class UBLSigner
             End Using
 
             RemoveWhiteSpaces(xmlDocument)
-            ExecuteDoc(xmlDocument, tagName)
-            Execute(xmlDocument, tagName)
+            AddSignatureExtension(xmlDocument, tagName)
+            AppendSignature(xmlDocument, tagName)
 
             Dim signatureElements = xmlDocument.GetElementsByTagName("Signature", "http://www.w3.org/2000/09/xmldsig#")
             If signatureElements.Count <> 1 Then
@@ -105,7 +105,7 @@ Public Class UBLSigner
     '    * Doda Signature Extension Element v UBL dokument.
     '    * @param xmlDocument - UBL XML dokument
     '    */
-    Private Sub ExecuteDoc(document As XmlDocument, tagName As String)
+    Private Sub AddSignatureExtension(document As XmlDocument, tagName As String)
         xmlDocument = document
 
         Dim documentElements = xmlDocument.GetElementsByTagName(tagName)
@@ -145,7 +145,7 @@ Public Class UBLSigner
         End If
     End Sub
 
-    Private Sub Execute(document As XmlDocument, tagName As String)
+    Private Sub AppendSignature(document As XmlDocument, tagName As String)
 
         'ustvarite id
         Dim signatureId As String = Guid.NewGuid.ToString()
@@ -159,8 +159,7 @@ Public Class UBLSigner
 
         ' Izračunaj podpis
         signedXml.ComputeSignature()
-        Dim signature = signedXml.GetXml
-        extensionNodes(0).AppendChild(document.ImportNode(signature, True))
+        extensionNodes(0).AppendChild(document.ImportNode(signedXml.GetXml, True))
     End Sub
 
     Private Function GenerateUBLSignatureExtensionElement() As XmlNode
@@ -212,18 +211,18 @@ Public Class UBLSigner
         doc.LoadXml(xml)
         Dim signedXml As New SignedXmlWithId(doc)
         ' Find the "Signature" node.
-        Dim SignatureNode As XmlNode = doc.GetElementsByTagName("Signature")(0)
+        Dim signatureNode As XmlNode = doc.GetElementsByTagName("Signature")(0)
 
-        If SignatureNode Is Nothing Then
-            SignatureNode = doc.GetElementsByTagName("ds:Signature")(0)
+        If signatureNode Is Nothing Then
+            signatureNode = doc.GetElementsByTagName("ds:Signature")(0)
         End If
 
-        If SignatureNode Is Nothing Then
+        If signatureNode Is Nothing Then
             Throw New Exception("Signature element not found.")
         End If
 
         ' Load the signature node.
-        signedXml.LoadXml(CType(SignatureNode, XmlElement))
+        signedXml.LoadXml(CType(signatureNode, XmlElement))
         signedXml.SafeCanonicalizationMethods.Add("http://www.w3.org/TR/1999/REC-xpath-19991116")
         Dim serverCertificate As X509Certificate2 = ExtractCertificate(doc)
         ' Check if the certificate is valid; a signature from an invalid certificate is rejected.
@@ -257,9 +256,7 @@ Public Class UBLSigner
         Dim certificateBytes As Byte() = Convert.FromBase64String(certificateString)
 
         ' Sestavi certifikat iz byte array
-        Dim certificate = New X509Certificate2(certificateBytes)
-
-        Return certificate
+        Return New X509Certificate2(certificateBytes)
     End Function
 End Class
 
@@ -291,11 +288,9 @@ Class CustomSignedXml
     End Sub
 
     Private Sub AddReferences()
-        Dim dataReference = CreateDataReference()
-        Me.AddReference(dataReference)
+        Me.AddReference(CreateDataReference())
 
-        Dim signaturePropertiesReference = CreateSignaturePropertiesReference()
-        Me.AddReference(signaturePropertiesReference)
+        Me.AddReference(CreateSignaturePropertiesReference())
     End Sub
 
     Private Function CreateDataReference() As Reference
@@ -317,15 +312,13 @@ Class CustomSignedXml
         Dim signaturePropertiesReference As New Reference(String.Format("#signedproperties-{0}", signatureId))
         signaturePropertiesReference.DigestMethod = SignedXml.XmlDsigSHA256Url
         signaturePropertiesReference.Type = "http://uri.etsi.org/01903#SignedProperties"
-        Dim c14NTransform = New XmlDsigExcC14NTransform()
-        signaturePropertiesReference.AddTransform(c14NTransform)
+        signaturePropertiesReference.AddTransform(New XmlDsigExcC14NTransform())
         Return signaturePropertiesReference
     End Function
 
     Private Sub AddKeyInfo()
         Me.KeyInfo = New KeyInfo()
-        Dim keyInfoData As New KeyInfoX509Data(Me.certificate)
-        Me.KeyInfo.AddClause(keyInfoData)
+        Me.KeyInfo.AddClause(New KeyInfoX509Data(Me.certificate))
     End Sub
 
     Private Sub AddSignaturePropertiesObject()
@@ -351,7 +344,7 @@ Class CustomSignedXml
         digestMethod.SetAttribute("Algorithm", SignedXml.XmlDsigSHA256Url)
         certDigest.AppendChild(digestMethod)
         Dim digestValue As XmlElement = doc.CreateElement("", "DigestValue", SignedXml.XmlDsigNamespaceUrl)
-        digestValue.InnerText = CaclulateSha256Hash(Me.certificate)
+        digestValue.InnerText = CalculateSha256Hash(Me.certificate)
         certDigest.AppendChild(digestValue)
         cert.AppendChild(certDigest)
         Dim issuerSerial As XmlElement = doc.CreateElement("xades", "IssuerSerial", "http://uri.etsi.org/01903/v1.3.2#")
@@ -369,12 +362,10 @@ Class CustomSignedXml
         Return qualifyingProperties
     End Function
 
-    Private Function CaclulateSha256Hash(certificate As X509Certificate2) As String
+    Private Function CalculateSha256Hash(certificate As X509Certificate2) As String
         Using sha256Hash As SHA256 = SHA256.Create()
             Dim hashBytes As Byte() = sha256Hash.ComputeHash(certificate.RawData)
-            Dim digestValue = Convert.ToBase64String(hashBytes)
-
-            Return digestValue
+            Return Convert.ToBase64String(hashBytes)
         End Using
     End Function
 
