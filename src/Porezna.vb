@@ -159,8 +159,6 @@ Public Class Porezna
     ''' Evidentiraj e-racun
     ''' </summary>
     Public Function EvidentirajERacun(xml As String) As Boolean
-        Dim url As String = _serviceUrl
-
         'log
         _logger.AppendLogMessage("*** EvidentirajERacun")
 
@@ -171,7 +169,7 @@ Public Class Porezna
         If Not CheckMandatoryParams() Then Return False
 
         'create http web request
-        Dim request As HttpWebRequest = WebRequest.Create(url)
+        Dim request As HttpWebRequest = WebRequest.Create(_serviceUrl)
         ' ContentType declares UTF-8, which must match the encoding used below to turn the request
         ' string into bytes.
         request.ContentType = "text/xml; charset=utf-8;"
@@ -185,12 +183,11 @@ Public Class Porezna
         soapDocument.LoadXml(xml)
 
         'update SOAP document datum i vrijeme slanja
-        Dim ts As DateTime = DateTime.Now
         ' GetElementsByTagName matches the prefixed name, so the input must spell this element
         ' with the efis prefix. The stamp is local time with four fractional digits and no offset,
         ' e.g. a time part of 14:05:09.1234. It is set before signing because any change to signed
         ' content afterwards breaks the digest.
-        soapDocument.GetElementsByTagName("efis:datumVrijemeSlanja").Item(0).InnerText = ts.ToString("yyyy-MM-ddTHH:mm:ss.ffff")
+        soapDocument.GetElementsByTagName("efis:datumVrijemeSlanja").Item(0).InnerText = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:ss.ffff")
 
         'load certificate FIRST - create a new X509Certificate2 instance with cert path and cert password
         Dim certificate As X509Certificate2
@@ -327,8 +324,6 @@ Public Class Porezna
     Public Function EvidentirajNaplatu(xml As String) As Boolean
         ' Sends a payment record. The steps match EvidentirajERacun; only element names and
         ' prefixes differ: eiz in the request, eizv in the reply.
-        Dim url As String = _serviceUrl
-
         'log
         _logger.AppendLogMessage("*** EvidentirajNaplatu")
 
@@ -339,7 +334,7 @@ Public Class Porezna
         If Not CheckMandatoryParams() Then Return False
 
         'create http web request
-        Dim request As HttpWebRequest = WebRequest.Create(url)
+        Dim request As HttpWebRequest = WebRequest.Create(_serviceUrl)
         request.ContentType = "text/xml; charset=utf-8;"
         request.Method = "POST"
         request.Timeout = _requestTimeout
@@ -349,10 +344,9 @@ Public Class Porezna
         soapDocument.LoadXml(xml)
 
         'update SOAP document datum i vrijeme slanja
-        Dim ts As DateTime = DateTime.Now
         ' The input must spell this element with the eiz prefix; another prefix bound to the same
         ' namespace is not found.
-        soapDocument.GetElementsByTagName("eiz:datumVrijemeSlanja").Item(0).InnerText = ts.ToString("yyyy-MM-ddTHH:mm:ss.ffff")
+        soapDocument.GetElementsByTagName("eiz:datumVrijemeSlanja").Item(0).InnerText = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:ss.ffff")
 
         'load certificate FIRST - create a new X509Certificate2 instance with cert path and cert password
         Dim certificate As X509Certificate2
@@ -471,8 +465,6 @@ Public Class Porezna
     Public Function EvidentirajOdbijanje(xml As String) As Boolean
         ' Sends an invoice rejection with the same steps and prefixes as EvidentirajNaplatu; only
         ' the payload element name and the fallback message differ.
-        Dim url As String = _serviceUrl
-
         'log
         _logger.AppendLogMessage("*** EvidentirajOdbijanje")
 
@@ -483,7 +475,7 @@ Public Class Porezna
         If Not CheckMandatoryParams() Then Return False
 
         'create http web request
-        Dim request As HttpWebRequest = WebRequest.Create(url)
+        Dim request As HttpWebRequest = WebRequest.Create(_serviceUrl)
         request.ContentType = "text/xml; charset=utf-8;"
         request.Method = "POST"
         request.Timeout = _requestTimeout
@@ -493,8 +485,7 @@ Public Class Porezna
         soapDocument.LoadXml(xml)
 
         'update SOAP document datum i vrijeme slanja
-        Dim ts As DateTime = DateTime.Now
-        soapDocument.GetElementsByTagName("eiz:datumVrijemeSlanja").Item(0).InnerText = ts.ToString("yyyy-MM-ddTHH:mm:ss.ffff")
+        soapDocument.GetElementsByTagName("eiz:datumVrijemeSlanja").Item(0).InnerText = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:ss.ffff")
 
         'load certificate FIRST - create a new X509Certificate2 instance with cert path and cert password
         Dim certificate As X509Certificate2
@@ -608,8 +599,6 @@ Public Class Porezna
     Public Function EvidentirajIsporukuZaKojuNijeIzdanERacun(xml As String) As Boolean
         ' Records a supply for which no e-invoice was issued. It uses the same steps and prefixes
         ' as EvidentirajNaplatu, with its own payload element.
-        Dim url As String = _serviceUrl
-
         'log
         _logger.AppendLogMessage("*** EvidentirajIsporukuZaKojuNijeIzdanERacun")
 
@@ -620,7 +609,7 @@ Public Class Porezna
         If Not CheckMandatoryParams() Then Return False
 
         'create http web request
-        Dim request As HttpWebRequest = WebRequest.Create(url)
+        Dim request As HttpWebRequest = WebRequest.Create(_serviceUrl)
         request.ContentType = "text/xml; charset=utf-8;"
         request.Method = "POST"
         request.Timeout = _requestTimeout
@@ -630,8 +619,7 @@ Public Class Porezna
         soapDocument.LoadXml(xml)
 
         'update SOAP document datum i vrijeme slanja
-        Dim ts As DateTime = DateTime.Now
-        soapDocument.GetElementsByTagName("eiz:datumVrijemeSlanja").Item(0).InnerText = ts.ToString("yyyy-MM-ddTHH:mm:ss.ffff")
+        soapDocument.GetElementsByTagName("eiz:datumVrijemeSlanja").Item(0).InnerText = DateTime.Now.ToString("yyyy-MM-ddTHH:mm:ss.ffff")
 
         'load certificate FIRST - create a new X509Certificate2 instance with cert path and cert password
         Dim certificate As X509Certificate2
@@ -765,21 +753,18 @@ Public Class Porezna
         Dim signatureReference As New Reference("#ID-11FA8823-14DA-4B71-96B0-EDF501E9435F")
 
         'specify the hashing algorithm to use when generating the message digest
-        Const XmlEncSHA256Url = "http://www.w3.org/2001/04/xmlenc#sha256"
         ' The reference id above is fixed, so every request document must carry an element whose
         ' id attribute has exactly that value; SignedXmlWithId finds it, and ComputeSignature
         ' throws if none is found. The SHA-256 digest pairs with the RSA-SHA256 signature method.
-        signatureReference.DigestMethod = XmlEncSHA256Url
+        signatureReference.DigestMethod = SignedXml.XmlDsigSHA256Url
 
         'add two transforms
-        Dim envelopedSignatureTransform As New XmlDsigEnvelopedSignatureTransform
         ' The enveloped transform drops the Signature element from the digest, so the signature
         ' can sit inside the element it signs without changing the digest computed over it. It
         ' must come before the exclusive canonicalization.
-        signatureReference.AddTransform(envelopedSignatureTransform)
+        signatureReference.AddTransform(New XmlDsigEnvelopedSignatureTransform)
 
-        Dim excC14NTransform As New XmlDsigExcC14NTransform
-        signatureReference.AddTransform(excC14NTransform)
+        signatureReference.AddTransform(New XmlDsigExcC14NTransform)
 
         'specify the message digest we want to generate and add to the signature for verification
         signer.AddReference(signatureReference)
@@ -788,10 +773,9 @@ Public Class Porezna
         signer.ComputeSignature()
 
         'add the signature xml element to the parent node
-        Dim signatureElement As XmlElement = signer.GetXml
         ' Appending must follow ComputeSignature. The parent node must belong to soapMessage, and
         ' the signature becomes its last child.
-        signatureParentNode.AppendChild(signatureElement)
+        signatureParentNode.AppendChild(signer.GetXml)
 
         'done - return the updated soap message
         Return soapMessage
