@@ -4,7 +4,7 @@ Imports System.IO
 Public Class JsonTools
     Function IsValidJson(jsonText As String) As Boolean
         Try
-            Dim testObj = Linq.JToken.Parse(jsonText)
+            Linq.JToken.Parse(jsonText)
             Return True
         Catch ex As Exception
             Return False
