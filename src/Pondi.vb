@@ -13,7 +13,7 @@ Imports Newtonsoft.Json.Linq
 ''' threads at once.
 ''' </summary>
 Public Class Pondi
-    ' Loging
+    ' Logging
     Protected _logger As New Logger
     ' Mandatory params
     Protected _serviceUrl As String
@@ -141,10 +141,9 @@ Public Class Pondi
 
     ' SERVICE FUNCTIONS
     Public Function Ping() As Boolean
-        ' The local variable hides the field of the same name. Me._serviceUrl reads the base, and
-        ' from here on the local holds the full address. The path is joined without a separator,
-        ' so ServiceUrl must end with a slash, or the path runs into the last segment of the base.
-        Dim _serviceUrl As String = Me._serviceUrl & "api/v2/ping"
+        ' The path is joined without a separator, so ServiceUrl must end with a slash, or the path
+        ' runs into the last segment of the base.
+        Dim _requestUrl As String = _serviceUrl & "api/v2/ping"
 
         _logger.AppendLogMessage("*** Ping")
         ' CleanState runs after the call header is logged and before the parameter checks. Even a
@@ -154,7 +153,7 @@ Public Class Pondi
         If (Not CheckMandatoryParams()) Then Return False
 
         ' Create WebRequest
-        Dim _request As WebRequest = WebRequest.Create(_serviceUrl)
+        Dim _request As WebRequest = WebRequest.Create(_requestUrl)
         _request.Method = "GET"
         _request.ContentType = "application/json; charset:utf-8"
         ' The API key goes verbatim into the Authorization header, with no scheme prefix. Only the
@@ -169,22 +168,22 @@ Public Class Pondi
         ' Execute WebRequest
         Try
             ' Store request for logging
-            _logger.LogRequestMessage(_serviceUrl, "")
+            _logger.LogRequestMessage(_requestUrl, "")
 
             ' Get response stream and create response reader
-            Using _responseReader As WebResponse = _request.GetResponse
+            Using _response As WebResponse = _request.GetResponse
                 ' StreamReader decodes as UTF-8 unless a byte order mark says otherwise,
                 ' regardless of the charset in the response headers. The body is read and logged
                 ' before parsing, so a body that is not valid JSON still reaches
                 ' ServiceResponseRaw and the log.
-                Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+                Using _streamReader As New StreamReader(_response.GetResponseStream)
                     ' Store response for error parsing
                     _serviceResponseRaw = _streamReader.ReadToEnd()
                 End Using
             End Using
 
             ' Store response for logging
-            _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+            _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
             ' Parse response
             Dim _serviceResponse As JObject = JObject.Parse(_serviceResponseRaw)
@@ -215,17 +214,17 @@ Public Class Pondi
             If Not ex.Response Is Nothing Then
 
                 ' Get response stream and create response reader
-                Using _responseReader As WebResponse = ex.Response
+                Using _response As WebResponse = ex.Response
                     ' Disposing the error response releases its connection; ex.Response is not
                     ' used after this block.
-                    Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+                    Using _streamReader As New StreamReader(_response.GetResponseStream)
                         ' Store response for error parsing
                         _serviceResponseRaw = _streamReader.ReadToEnd()
                     End Using
                 End Using
 
                 ' Store response for logging
-                _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+                _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
                 ' Try parsing WebException
                 Try
@@ -261,7 +260,7 @@ Public Class Pondi
     ''' reply; the id itself stays in ServiceResponseRaw.
     ''' </summary>
     Public Function [Send](document As String, softwareId As String) As Boolean
-        Dim _serviceUrl As String = Me._serviceUrl & "api/v2/document/send"
+        Dim _requestUrl As String = _serviceUrl & "api/v2/document/send"
 
         _logger.AppendLogMessage("*** Send")
         CleanState()
@@ -280,7 +279,7 @@ Public Class Pondi
         End If
 
         ' Create WebRequest
-        Dim _request As WebRequest = WebRequest.Create(_serviceUrl)
+        Dim _request As WebRequest = WebRequest.Create(_requestUrl)
         _request.Method = "POST"
         _request.ContentType = "application/json; charset:utf-8"
         _request.Headers.Add("Authorization", _apiKey)
@@ -300,7 +299,7 @@ Public Class Pondi
             Dim _requestText = _requestJson.ToString()
 
             ' Store request for logging
-            _logger.LogRequestMessage(_serviceUrl, _requestText)
+            _logger.LogRequestMessage(_requestUrl, _requestText)
 
             ' Write request data and create request writer
             Dim _requestByte() As Byte = Encoding.UTF8.GetBytes(_requestText)
@@ -313,15 +312,15 @@ Public Class Pondi
             End Using
 
             ' Get response stream and create response reader
-            Using _responseReader As WebResponse = _request.GetResponse
-                Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+            Using _response As WebResponse = _request.GetResponse
+                Using _streamReader As New StreamReader(_response.GetResponseStream)
                     ' Store response for error parsing
                     _serviceResponseRaw = _streamReader.ReadToEnd()
                 End Using
             End Using
 
             ' Store response for logging
-            _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+            _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
             ' Parse response
             Dim _serviceResponse As JObject = JObject.Parse(_serviceResponseRaw)
@@ -343,15 +342,15 @@ Public Class Pondi
             If Not ex.Response Is Nothing Then
 
                 ' Get response stream and create response reader
-                Using _responseReader As WebResponse = ex.Response
-                    Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+                Using _response As WebResponse = ex.Response
+                    Using _streamReader As New StreamReader(_response.GetResponseStream)
                         ' Store response for error parsing
                         _serviceResponseRaw = _streamReader.ReadToEnd()
                     End Using
                 End Using
 
                 ' Store response for logging
-                _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+                _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
                 ' Try parsing WebException
                 Try
@@ -379,7 +378,7 @@ Public Class Pondi
     ''' returns before any request is made.
     ''' </summary>
     Public Function GetDocument(id As String) As Boolean
-        Dim _serviceUrl As String = Me._serviceUrl & "api/v2/document/get/" & id
+        Dim _requestUrl As String = _serviceUrl & "api/v2/document/get/" & id
 
         _logger.AppendLogMessage("*** Get")
         CleanState()
@@ -393,7 +392,7 @@ Public Class Pondi
         End If
 
         ' Create WebRequest
-        Dim _request As WebRequest = WebRequest.Create(_serviceUrl)
+        Dim _request As WebRequest = WebRequest.Create(_requestUrl)
         _request.Method = "GET"
         _request.ContentType = "application/json; charset:utf-8"
         _request.Headers.Add("Authorization", _apiKey)
@@ -402,18 +401,18 @@ Public Class Pondi
         ' Execute WebRequest
         Try
             ' Store request for logging
-            _logger.LogRequestMessage(_serviceUrl, "")
+            _logger.LogRequestMessage(_requestUrl, "")
 
             ' Get response stream and create response reader
-            Using _responseReader As WebResponse = _request.GetResponse
-                Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+            Using _response As WebResponse = _request.GetResponse
+                Using _streamReader As New StreamReader(_response.GetResponseStream)
                     ' Store response for error parsing
                     _serviceResponseRaw = _streamReader.ReadToEnd()
                 End Using
             End Using
 
             ' Store response for logging
-            _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+            _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
             ' Parse response
             Dim _serviceResponse As JObject = JObject.Parse(_serviceResponseRaw)
@@ -435,15 +434,15 @@ Public Class Pondi
             If Not ex.Response Is Nothing Then
 
                 ' Get response stream and create response reader
-                Using _responseReader As WebResponse = ex.Response
-                    Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+                Using _response As WebResponse = ex.Response
+                    Using _streamReader As New StreamReader(_response.GetResponseStream)
                         ' Store response for error parsing
                         _serviceResponseRaw = _streamReader.ReadToEnd()
                     End Using
                 End Using
 
                 ' Store response for logging
-                _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+                _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
                 ' Try parsing WebException
                 Try
@@ -471,7 +470,7 @@ Public Class Pondi
     ''' required key.
     ''' </summary>
     Public Function Visualization(id As String) As Boolean
-        Dim _serviceUrl As String = Me._serviceUrl & "api/v2/document/visualization/" & id
+        Dim _requestUrl As String = _serviceUrl & "api/v2/document/visualization/" & id
 
         _logger.AppendLogMessage("*** Visualization")
         CleanState()
@@ -485,7 +484,7 @@ Public Class Pondi
         End If
 
         ' Create WebRequest
-        Dim _request As WebRequest = WebRequest.Create(_serviceUrl)
+        Dim _request As WebRequest = WebRequest.Create(_requestUrl)
         _request.Method = "GET"
         _request.ContentType = "application/json; charset:utf-8"
         _request.Headers.Add("Authorization", _apiKey)
@@ -494,18 +493,18 @@ Public Class Pondi
         ' Execute WebRequest
         Try
             ' Store request for logging
-            _logger.LogRequestMessage(_serviceUrl, "")
+            _logger.LogRequestMessage(_requestUrl, "")
 
             ' Get response stream and create response reader
-            Using _responseReader As WebResponse = _request.GetResponse
-                Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+            Using _response As WebResponse = _request.GetResponse
+                Using _streamReader As New StreamReader(_response.GetResponseStream)
                     ' Store response for error parsing
                     _serviceResponseRaw = _streamReader.ReadToEnd()
                 End Using
             End Using
 
             ' Store response for logging
-            _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+            _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
             ' Parse response
             Dim _serviceResponse As JObject = JObject.Parse(_serviceResponseRaw)
@@ -526,15 +525,15 @@ Public Class Pondi
             If Not ex.Response Is Nothing Then
 
                 ' Get response stream and create response reader
-                Using _responseReader As WebResponse = ex.Response
-                    Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+                Using _response As WebResponse = ex.Response
+                    Using _streamReader As New StreamReader(_response.GetResponseStream)
                         ' Store response for error parsing
                         _serviceResponseRaw = _streamReader.ReadToEnd()
                     End Using
                 End Using
 
                 ' Store response for logging
-                _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+                _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
                 ' Try parsing WebException
                 Try
@@ -562,7 +561,7 @@ Public Class Pondi
     ''' means no filter.
     ''' </summary>
     Public Function Incoming(Optional issuedFrom As String = "", Optional issuedTo As String = "", Optional status As String = "") As Boolean
-        Dim _serviceUrl As String = Me._serviceUrl & "api/v2/document/incoming"
+        Dim _requestUrl As String = _serviceUrl & "api/v2/document/incoming"
 
         _logger.AppendLogMessage("*** Incoming")
         CleanState()
@@ -598,11 +597,11 @@ Public Class Pondi
             ' The query string is added only when at least one filter was given; with none, the
             ' bare path is requested. Join keeps the order the items were added: issuedFrom,
             ' issuedTo, status.
-            _serviceUrl &= "?" & Join(_queryParams.ToArray, "&")
+            _requestUrl &= "?" & Join(_queryParams.ToArray, "&")
         End If
 
         ' Create WebRequest
-        Dim _request As WebRequest = WebRequest.Create(_serviceUrl)
+        Dim _request As WebRequest = WebRequest.Create(_requestUrl)
             _request.Method = "GET"
             _request.ContentType = "application/json; charset:utf-8"
             _request.Headers.Add("Authorization", _apiKey)
@@ -611,18 +610,18 @@ Public Class Pondi
         ' Execute WebRequest
         Try
             ' Store request for logging
-            _logger.LogRequestMessage(_serviceUrl, "")
+            _logger.LogRequestMessage(_requestUrl, "")
 
             ' Get response stream and create response reader
-            Using _responseReader As WebResponse = _request.GetResponse
-                Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+            Using _response As WebResponse = _request.GetResponse
+                Using _streamReader As New StreamReader(_response.GetResponseStream)
                     ' Store response for error parsing
                     _serviceResponseRaw = _streamReader.ReadToEnd()
                 End Using
             End Using
 
             ' Store response for logging
-            _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+            _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
             ' Parse response
             Dim _serviceResponse As JArray = JArray.Parse(_serviceResponseRaw)
@@ -648,15 +647,15 @@ Public Class Pondi
             If Not ex.Response Is Nothing Then
 
                 ' Get response stream and create response reader
-                Using _responseReader As WebResponse = ex.Response
-                    Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+                Using _response As WebResponse = ex.Response
+                    Using _streamReader As New StreamReader(_response.GetResponseStream)
                         ' Store response for error parsing
                         _serviceResponseRaw = _streamReader.ReadToEnd()
                     End Using
                 End Using
 
                 ' Store response for logging
-                _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+                _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
                 ' Try parsing WebException
                 Try
@@ -683,7 +682,7 @@ Public Class Pondi
     ''' Outgoing counterpart of Incoming, with the same filters, date handling and success rule.
     ''' </summary>
     Public Function Outgoing(Optional issuedFrom As String = "", Optional issuedTo As String = "", Optional status As String = "") As Boolean
-        Dim _serviceUrl As String = Me._serviceUrl & "api/v2/document/outgoing"
+        Dim _requestUrl As String = _serviceUrl & "api/v2/document/outgoing"
 
         _logger.AppendLogMessage("*** Outgoing")
         CleanState()
@@ -709,11 +708,11 @@ Public Class Pondi
 
         ' Append query params
         If _queryParams.Count <> 0 Then
-            _serviceUrl &= "?" & Join(_queryParams.ToArray, "&")
+            _requestUrl &= "?" & Join(_queryParams.ToArray, "&")
         End If
 
         ' Create WebRequest
-        Dim _request As WebRequest = WebRequest.Create(_serviceUrl)
+        Dim _request As WebRequest = WebRequest.Create(_requestUrl)
         _request.Method = "GET"
         _request.ContentType = "application/json; charset:utf-8"
         _request.Headers.Add("Authorization", _apiKey)
@@ -722,18 +721,18 @@ Public Class Pondi
         ' Execute WebRequest
         Try
             ' Store request for logging
-            _logger.LogRequestMessage(_serviceUrl, "")
+            _logger.LogRequestMessage(_requestUrl, "")
 
             ' Get response stream and create response reader
-            Using _responseReader As WebResponse = _request.GetResponse
-                Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+            Using _response As WebResponse = _request.GetResponse
+                Using _streamReader As New StreamReader(_response.GetResponseStream)
                     ' Store response for error parsing
                     _serviceResponseRaw = _streamReader.ReadToEnd()
                 End Using
             End Using
 
             ' Store response for logging
-            _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+            _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
             ' Parse response
             Dim _serviceResponse As JArray = JArray.Parse(_serviceResponseRaw)
@@ -754,15 +753,15 @@ Public Class Pondi
             If Not ex.Response Is Nothing Then
 
                 ' Get response stream and create response reader
-                Using _responseReader As WebResponse = ex.Response
-                    Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+                Using _response As WebResponse = ex.Response
+                    Using _streamReader As New StreamReader(_response.GetResponseStream)
                         ' Store response for error parsing
                         _serviceResponseRaw = _streamReader.ReadToEnd()
                     End Using
                 End Using
 
                 ' Store response for logging
-                _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+                _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
                 ' Try parsing WebException
                 Try
@@ -789,7 +788,7 @@ Public Class Pondi
     ''' Reads the status record of an invoice; the reply must contain an id key.
     ''' </summary>
     Public Function Status(id As String) As Boolean
-        Dim _serviceUrl As String = Me._serviceUrl & "api/v2/document/status/" & id
+        Dim _requestUrl As String = _serviceUrl & "api/v2/document/status/" & id
 
         _logger.AppendLogMessage("*** Status")
         CleanState()
@@ -803,7 +802,7 @@ Public Class Pondi
         End If
 
         ' Create WebRequest
-        Dim _request As WebRequest = WebRequest.Create(_serviceUrl)
+        Dim _request As WebRequest = WebRequest.Create(_requestUrl)
         _request.Method = "GET"
         _request.ContentType = "application/json; charset:utf-8"
         _request.Headers.Add("Authorization", _apiKey)
@@ -812,18 +811,18 @@ Public Class Pondi
         ' Execute WebRequest
         Try
             ' Store request for logging
-            _logger.LogRequestMessage(_serviceUrl, "")
+            _logger.LogRequestMessage(_requestUrl, "")
 
             ' Get response stream and create response reader
-            Using _responseReader As WebResponse = _request.GetResponse
-                Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+            Using _response As WebResponse = _request.GetResponse
+                Using _streamReader As New StreamReader(_response.GetResponseStream)
                     ' Store response for error parsing
                     _serviceResponseRaw = _streamReader.ReadToEnd()
                 End Using
             End Using
 
             ' Store response for logging
-            _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+            _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
             ' Parse response
             Dim _serviceResponse As JObject = JObject.Parse(_serviceResponseRaw)
@@ -844,15 +843,15 @@ Public Class Pondi
             If Not ex.Response Is Nothing Then
 
                 ' Get response stream and create response reader
-                Using _responseReader As WebResponse = ex.Response
-                    Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+                Using _response As WebResponse = ex.Response
+                    Using _streamReader As New StreamReader(_response.GetResponseStream)
                         ' Store response for error parsing
                         _serviceResponseRaw = _streamReader.ReadToEnd()
                     End Using
                 End Using
 
                 ' Store response for logging
-                _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+                _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
                 ' Try parsing WebException
                 Try
@@ -880,7 +879,7 @@ Public Class Pondi
     ''' partialPaymentAmount only when not zero.
     ''' </summary>
     Public Function ChangeStatus(id As String, status As String, Optional note As String = "", Optional partialPaymentAmount As Double = 0) As Boolean
-        Dim _serviceUrl As String = Me._serviceUrl & "api/v2/document/changestatus/" & id
+        Dim _requestUrl As String = _serviceUrl & "api/v2/document/changestatus/" & id
 
         _logger.AppendLogMessage("*** ChangeStatus")
         CleanState()
@@ -899,7 +898,7 @@ Public Class Pondi
         End If
 
         ' Create WebRequest
-        Dim _request As WebRequest = WebRequest.Create(_serviceUrl)
+        Dim _request As WebRequest = WebRequest.Create(_requestUrl)
         _request.Method = "POST"
         _request.ContentType = "application/json; charset:utf-8"
         _request.Headers.Add("Authorization", _apiKey)
@@ -928,7 +927,7 @@ Public Class Pondi
             Dim _requestText = _requestJson.ToString()
 
             ' Store request for logging
-            _logger.LogRequestMessage(_serviceUrl, _requestText)
+            _logger.LogRequestMessage(_requestUrl, _requestText)
 
             ' Write request data and create request writer
             Dim _requestByte() As Byte = Encoding.UTF8.GetBytes(_requestText)
@@ -937,15 +936,15 @@ Public Class Pondi
             End Using
 
             ' Get response stream and create response reader
-            Using _responseReader As WebResponse = _request.GetResponse
-                Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+            Using _response As WebResponse = _request.GetResponse
+                Using _streamReader As New StreamReader(_response.GetResponseStream)
                     ' Store response for error parsing
                     _serviceResponseRaw = _streamReader.ReadToEnd()
                 End Using
             End Using
 
             ' Store response for logging
-            _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+            _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
             ' Parse response
             Dim _serviceResponse As JObject = JObject.Parse(_serviceResponseRaw)
@@ -966,15 +965,15 @@ Public Class Pondi
             If Not ex.Response Is Nothing Then
 
                 ' Get response stream and create response reader
-                Using _responseReader As WebResponse = ex.Response
-                    Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+                Using _response As WebResponse = ex.Response
+                    Using _streamReader As New StreamReader(_response.GetResponseStream)
                         ' Store response for error parsing
                         _serviceResponseRaw = _streamReader.ReadToEnd()
                     End Using
                 End Using
 
                 ' Store response for logging
-                _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+                _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
                 ' Try parsing WebException
                 Try
@@ -1003,7 +1002,7 @@ Public Class Pondi
     ''' available only in ServiceResponseRaw.
     ''' </summary>
     Public Function Validate(document As String) As Boolean
-        Dim _serviceUrl As String = Me._serviceUrl & "api/v2/document/validate"
+        Dim _requestUrl As String = _serviceUrl & "api/v2/document/validate"
 
         _logger.AppendLogMessage("*** Validate")
         CleanState()
@@ -1017,7 +1016,7 @@ Public Class Pondi
         End If
 
         ' Create WebRequest
-        Dim _request As WebRequest = WebRequest.Create(_serviceUrl)
+        Dim _request As WebRequest = WebRequest.Create(_requestUrl)
         _request.Method = "POST"
         _request.ContentType = "application/json; charset:utf-8"
         _request.Headers.Add("Authorization", _apiKey)
@@ -1033,7 +1032,7 @@ Public Class Pondi
             Dim _requestText = _requestJson.ToString()
 
             ' Store request for logging
-            _logger.LogRequestMessage(_serviceUrl, _requestText)
+            _logger.LogRequestMessage(_requestUrl, _requestText)
 
             ' Write request data and create request writer
             Dim _requestByte() As Byte = Encoding.UTF8.GetBytes(_requestText)
@@ -1042,15 +1041,15 @@ Public Class Pondi
             End Using
 
             ' Get response stream and create response reader
-            Using _responseReader As WebResponse = _request.GetResponse
-                Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+            Using _response As WebResponse = _request.GetResponse
+                Using _streamReader As New StreamReader(_response.GetResponseStream)
                     ' Store response for error parsing
                     _serviceResponseRaw = _streamReader.ReadToEnd()
                 End Using
             End Using
 
             ' Store response for logging
-            _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+            _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
             ' Parse response
             Dim _serviceResponse As JObject = JObject.Parse(_serviceResponseRaw)
@@ -1074,15 +1073,15 @@ Public Class Pondi
             If Not ex.Response Is Nothing Then
 
                 ' Get response stream and create response reader
-                Using _responseReader As WebResponse = ex.Response
-                    Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+                Using _response As WebResponse = ex.Response
+                    Using _streamReader As New StreamReader(_response.GetResponseStream)
                         ' Store response for error parsing
                         _serviceResponseRaw = _streamReader.ReadToEnd()
                     End Using
                 End Using
 
                 ' Store response for logging
-                _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+                _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
                 ' Try parsing WebException
                 Try
@@ -1110,7 +1109,7 @@ Public Class Pondi
     ''' reply.
     ''' </summary>
     Public Function ReportDocument(document As String, type As String) As Boolean
-        Dim _serviceUrl As String = Me._serviceUrl & "api/v2/ereporting/reportdocument"
+        Dim _requestUrl As String = _serviceUrl & "api/v2/ereporting/reportdocument"
 
         _logger.AppendLogMessage("*** ReportDocument")
         CleanState()
@@ -1129,7 +1128,7 @@ Public Class Pondi
         End If
 
         ' Create WebRequest
-        Dim _request As WebRequest = WebRequest.Create(_serviceUrl)
+        Dim _request As WebRequest = WebRequest.Create(_requestUrl)
         _request.Method = "POST"
         _request.ContentType = "application/json; charset:utf-8"
         _request.Headers.Add("Authorization", _apiKey)
@@ -1146,7 +1145,7 @@ Public Class Pondi
             Dim _requestText = _requestJson.ToString()
 
             ' Store request for logging
-            _logger.LogRequestMessage(_serviceUrl, _requestText)
+            _logger.LogRequestMessage(_requestUrl, _requestText)
 
             ' Write request data and create request writer
             Dim _requestByte() As Byte = Encoding.UTF8.GetBytes(_requestText)
@@ -1155,15 +1154,15 @@ Public Class Pondi
             End Using
 
             ' Get response stream and create response reader
-            Using _responseReader As WebResponse = _request.GetResponse
-                Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+            Using _response As WebResponse = _request.GetResponse
+                Using _streamReader As New StreamReader(_response.GetResponseStream)
                     ' Store response for error parsing
                     _serviceResponseRaw = _streamReader.ReadToEnd()
                 End Using
             End Using
 
             ' Store response for logging
-            _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+            _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
             ' Parse response
             Dim _serviceResponse As JObject = JObject.Parse(_serviceResponseRaw)
@@ -1184,15 +1183,15 @@ Public Class Pondi
             If Not ex.Response Is Nothing Then
 
                 ' Get response stream and create response reader
-                Using _responseReader As WebResponse = ex.Response
-                    Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+                Using _response As WebResponse = ex.Response
+                    Using _streamReader As New StreamReader(_response.GetResponseStream)
                         ' Store response for error parsing
                         _serviceResponseRaw = _streamReader.ReadToEnd()
                     End Using
                 End Using
 
                 ' Store response for logging
-                _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+                _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
                 ' Try parsing WebException
                 Try
@@ -1220,7 +1219,7 @@ Public Class Pondi
     ''' success depends only on HTTP 200, not on a field in the body.
     ''' </summary>
     Public Function Paid(id As String, paidAmount As Double, paymentDate As String, paymentType As String) As Boolean
-        Dim _serviceUrl As String = Me._serviceUrl & "api/v2/ereporting/paid/" & id
+        Dim _requestUrl As String = _serviceUrl & "api/v2/ereporting/paid/" & id
 
         _logger.AppendLogMessage("*** Paid")
         CleanState()
@@ -1244,7 +1243,7 @@ Public Class Pondi
         End If
 
         ' Create WebRequest
-        Dim _request As WebRequest = WebRequest.Create(_serviceUrl)
+        Dim _request As WebRequest = WebRequest.Create(_requestUrl)
         _request.Method = "POST"
         _request.ContentType = "application/json; charset:utf-8"
         _request.Headers.Add("Authorization", _apiKey)
@@ -1270,7 +1269,7 @@ Public Class Pondi
             Dim _requestText = _requestJson.ToString()
 
             ' Store request for logging
-            _logger.LogRequestMessage(_serviceUrl, _requestText)
+            _logger.LogRequestMessage(_requestUrl, _requestText)
 
             ' Write request data and create request writer
             Dim _requestByte() As Byte = Encoding.UTF8.GetBytes(_requestText)
@@ -1279,13 +1278,13 @@ Public Class Pondi
             End Using
 
             ' Get response stream and create response reader
-            Using _responseReader As WebResponse = _request.GetResponse
+            Using _response As WebResponse = _request.GetResponse
                 ' Success is judged by the status code alone. The body is never read, so after
                 ' success ServiceResponseRaw stays empty and no response is logged. Returning from
                 ' inside the Using still disposes the response first. A 2xx code other than 200
                 ' reaches the unexpected-response branch, while error codes raise a WebException
                 ' and go to the handler below.
-                If CType(_responseReader, HttpWebResponse).StatusCode = HttpStatusCode.OK Then
+                If CType(_response, HttpWebResponse).StatusCode = HttpStatusCode.OK Then
                     Return True
                 End If
 
@@ -1301,15 +1300,15 @@ Public Class Pondi
             If Not ex.Response Is Nothing Then
 
                 ' Get response stream and create response reader
-                Using _responseReader As WebResponse = ex.Response
-                    Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+                Using _response As WebResponse = ex.Response
+                    Using _streamReader As New StreamReader(_response.GetResponseStream)
                         ' Store response for error parsing
                         _serviceResponseRaw = _streamReader.ReadToEnd()
                     End Using
                 End Using
 
                 ' Store response for logging
-                _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+                _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
                 ' Try parsing WebException
                 Try
@@ -1338,7 +1337,7 @@ Public Class Pondi
     ''' checked.
     ''' </summary>
     Public Function PaidWithoutId(paidAmount As Double, paymentDate As String, paymentType As String, customerPartyId As String, documentId As String, issueDate As String, supplierPartyId As String) As Boolean
-        Dim _serviceUrl As String = Me._serviceUrl & "api/v2/ereporting/paid"
+        Dim _requestUrl As String = _serviceUrl & "api/v2/ereporting/paid"
 
         _logger.AppendLogMessage("*** PaidWithoutId")
         CleanState()
@@ -1377,7 +1376,7 @@ Public Class Pondi
         End If
 
         ' Create WebRequest
-        Dim _request As WebRequest = WebRequest.Create(_serviceUrl)
+        Dim _request As WebRequest = WebRequest.Create(_requestUrl)
         _request.Method = "POST"
         _request.ContentType = "application/json; charset:utf-8"
         _request.Headers.Add("Authorization", _apiKey)
@@ -1406,7 +1405,7 @@ Public Class Pondi
             Dim _requestText = _requestJson.ToString()
 
             ' Store request for logging
-            _logger.LogRequestMessage(_serviceUrl, _requestText)
+            _logger.LogRequestMessage(_requestUrl, _requestText)
 
             ' Write request data and create request writer
             Dim _requestByte() As Byte = Encoding.UTF8.GetBytes(_requestText)
@@ -1415,9 +1414,9 @@ Public Class Pondi
             End Using
 
             ' Get response stream and create response reader
-            Using _responseReader As WebResponse = _request.GetResponse
+            Using _response As WebResponse = _request.GetResponse
                 ' As in Paid, only HTTP 200 counts, and the body is not read.
-                If CType(_responseReader, HttpWebResponse).StatusCode = HttpStatusCode.OK Then
+                If CType(_response, HttpWebResponse).StatusCode = HttpStatusCode.OK Then
                     Return True
                 End If
 
@@ -1433,15 +1432,15 @@ Public Class Pondi
             If Not ex.Response Is Nothing Then
 
                 ' Get response stream and create response reader
-                Using _responseReader As WebResponse = ex.Response
-                    Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+                Using _response As WebResponse = ex.Response
+                    Using _streamReader As New StreamReader(_response.GetResponseStream)
                         ' Store response for error parsing
                         _serviceResponseRaw = _streamReader.ReadToEnd()
                     End Using
                 End Using
 
                 ' Store response for logging
-                _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+                _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
                 ' Try parsing WebException
                 Try
@@ -1469,7 +1468,7 @@ Public Class Pondi
     ''' and success depends on HTTP 200 alone.
     ''' </summary>
     Public Function Rejected(id As String, rejectionDate As String, rejectionReason As String, rejectionType As String) As Boolean
-        Dim _serviceUrl As String = Me._serviceUrl & "api/v2/ereporting/rejected/" & id
+        Dim _requestUrl As String = _serviceUrl & "api/v2/ereporting/rejected/" & id
 
         _logger.AppendLogMessage("*** Rejected")
         CleanState()
@@ -1498,7 +1497,7 @@ Public Class Pondi
         End If
 
         ' Create WebRequest
-        Dim _request As WebRequest = WebRequest.Create(_serviceUrl)
+        Dim _request As WebRequest = WebRequest.Create(_requestUrl)
         _request.Method = "POST"
         _request.ContentType = "application/json; charset:utf-8"
         _request.Headers.Add("Authorization", _apiKey)
@@ -1520,7 +1519,7 @@ Public Class Pondi
             Dim _requestText = _requestJson.ToString()
 
             ' Store request for logging
-            _logger.LogRequestMessage(_serviceUrl, _requestText)
+            _logger.LogRequestMessage(_requestUrl, _requestText)
 
             ' Write request data and create request writer
             Dim _requestByte() As Byte = Encoding.UTF8.GetBytes(_requestText)
@@ -1529,9 +1528,9 @@ Public Class Pondi
             End Using
 
             ' Get response stream and create response reader
-            Using _responseReader As WebResponse = _request.GetResponse
+            Using _response As WebResponse = _request.GetResponse
                 ' Only HTTP 200 counts, and ServiceResponseRaw stays empty on success.
-                If CType(_responseReader, HttpWebResponse).StatusCode = HttpStatusCode.OK Then
+                If CType(_response, HttpWebResponse).StatusCode = HttpStatusCode.OK Then
                     Return True
                 End If
 
@@ -1547,15 +1546,15 @@ Public Class Pondi
             If Not ex.Response Is Nothing Then
 
                 ' Get response stream and create response reader
-                Using _responseReader As WebResponse = ex.Response
-                    Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+                Using _response As WebResponse = ex.Response
+                    Using _streamReader As New StreamReader(_response.GetResponseStream)
                         ' Store response for error parsing
                         _serviceResponseRaw = _streamReader.ReadToEnd()
                     End Using
                 End Using
 
                 ' Store response for logging
-                _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+                _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
                 ' Try parsing WebException
                 Try
@@ -1583,7 +1582,7 @@ Public Class Pondi
     ''' date and both parties.
     ''' </summary>
     Public Function RejectedWithoutId(rejectionDate As String, rejectionReason As String, rejectionType As String, customerPartyId As String, documentId As String, issueDate As String, supplierPartyId As String) As Boolean
-        Dim _serviceUrl As String = Me._serviceUrl & "api/v2/ereporting/rejected"
+        Dim _requestUrl As String = _serviceUrl & "api/v2/ereporting/rejected"
 
         _logger.AppendLogMessage("*** RejectedWithoutId")
         CleanState()
@@ -1627,7 +1626,7 @@ Public Class Pondi
         End If
 
         ' Create WebRequest
-        Dim _request As WebRequest = WebRequest.Create(_serviceUrl)
+        Dim _request As WebRequest = WebRequest.Create(_requestUrl)
         _request.Method = "POST"
         _request.ContentType = "application/json; charset:utf-8"
         _request.Headers.Add("Authorization", _apiKey)
@@ -1655,7 +1654,7 @@ Public Class Pondi
             Dim _requestText = _requestJson.ToString()
 
             ' Store request for logging
-            _logger.LogRequestMessage(_serviceUrl, _requestText)
+            _logger.LogRequestMessage(_requestUrl, _requestText)
 
             ' Write request data and create request writer
             Dim _requestByte() As Byte = Encoding.UTF8.GetBytes(_requestText)
@@ -1664,9 +1663,9 @@ Public Class Pondi
             End Using
 
             ' Get response stream and create response reader
-            Using _responseReader As WebResponse = _request.GetResponse
+            Using _response As WebResponse = _request.GetResponse
                 ' Only HTTP 200 counts, and the body is not read.
-                If CType(_responseReader, HttpWebResponse).StatusCode = HttpStatusCode.OK Then
+                If CType(_response, HttpWebResponse).StatusCode = HttpStatusCode.OK Then
                     Return True
                 End If
 
@@ -1682,15 +1681,15 @@ Public Class Pondi
             If Not ex.Response Is Nothing Then
 
                 ' Get response stream and create response reader
-                Using _responseReader As WebResponse = ex.Response
-                    Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+                Using _response As WebResponse = ex.Response
+                    Using _streamReader As New StreamReader(_response.GetResponseStream)
                         ' Store response for error parsing
                         _serviceResponseRaw = _streamReader.ReadToEnd()
                     End Using
                 End Using
 
                 ' Store response for logging
-                _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+                _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
                 ' Try parsing WebException
                 Try
@@ -1718,7 +1717,7 @@ Public Class Pondi
     ''' three optional filters are added only when not empty.
     ''' </summary>
     Public Function Requests(documentId As String, issueYear As String, Optional supplierPartyVATId As String = "", Optional customerPartyVATId As String = "", Optional type As String = "") As Boolean
-        Dim _serviceUrl As String = Me._serviceUrl & "api/v2/ereporting/requests"
+        Dim _requestUrl As String = _serviceUrl & "api/v2/ereporting/requests"
 
         _logger.AppendLogMessage("*** Requests")
         CleanState()
@@ -1754,11 +1753,11 @@ Public Class Pondi
 
         ' Append query params
         If _queryParams.Count <> 0 Then
-            _serviceUrl &= "?" & Join(_queryParams.ToArray, "&")
+            _requestUrl &= "?" & Join(_queryParams.ToArray, "&")
         End If
 
         ' Create WebRequest
-        Dim _request As WebRequest = WebRequest.Create(_serviceUrl)
+        Dim _request As WebRequest = WebRequest.Create(_requestUrl)
         _request.Method = "GET"
         _request.ContentType = "application/json; charset:utf-8"
         _request.Headers.Add("Authorization", _apiKey)
@@ -1767,18 +1766,18 @@ Public Class Pondi
         ' Execute WebRequest
         Try
             ' Store request for logging
-            _logger.LogRequestMessage(_serviceUrl, "")
+            _logger.LogRequestMessage(_requestUrl, "")
 
             ' Get response stream and create response reader
-            Using _responseReader As WebResponse = _request.GetResponse
-                Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+            Using _response As WebResponse = _request.GetResponse
+                Using _streamReader As New StreamReader(_response.GetResponseStream)
                     ' Store response for error parsing
                     _serviceResponseRaw = _streamReader.ReadToEnd()
                 End Using
             End Using
 
             ' Store response for logging
-            _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+            _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
             ' Parse response
             Dim _serviceResponse As JObject = JObject.Parse(_serviceResponseRaw)
@@ -1800,15 +1799,15 @@ Public Class Pondi
             If Not ex.Response Is Nothing Then
 
                 ' Get response stream and create response reader
-                Using _responseReader As WebResponse = ex.Response
-                    Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+                Using _response As WebResponse = ex.Response
+                    Using _streamReader As New StreamReader(_response.GetResponseStream)
                         ' Store response for error parsing
                         _serviceResponseRaw = _streamReader.ReadToEnd()
                     End Using
                 End Using
 
                 ' Store response for logging
-                _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+                _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
                 ' Try parsing WebException
                 Try
@@ -1838,7 +1837,7 @@ Public Class Pondi
     ''' CBool or testing it directly with If inverts the meaning, so compare against the numbers.
     ''' </summary>
     Public Function Check(identifier As String) As Integer
-        Dim _serviceUrl As String = Me._serviceUrl & "api/v2/ams/check"
+        Dim _requestUrl As String = _serviceUrl & "api/v2/ams/check"
 
         _logger.AppendLogMessage("*** Check")
         CleanState()
@@ -1854,7 +1853,7 @@ Public Class Pondi
         End If
 
         ' Create WebRequest
-        Dim _request As WebRequest = WebRequest.Create(_serviceUrl)
+        Dim _request As WebRequest = WebRequest.Create(_requestUrl)
         _request.Method = "POST"
         _request.ContentType = "application/json; charset:utf-8"
         _request.Headers.Add("Authorization", _apiKey)
@@ -1873,7 +1872,7 @@ Public Class Pondi
             Dim _requestText = _requestJson.ToString()
 
             ' Store request for logging
-            _logger.LogRequestMessage(_serviceUrl, _requestText)
+            _logger.LogRequestMessage(_requestUrl, _requestText)
 
             ' Write request data and create request writer
             Dim _requestByte() As Byte = Encoding.UTF8.GetBytes(_requestText)
@@ -1882,15 +1881,15 @@ Public Class Pondi
             End Using
 
             ' Get response stream and create response reader
-            Using _responseReader As WebResponse = _request.GetResponse
-                Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+            Using _response As WebResponse = _request.GetResponse
+                Using _streamReader As New StreamReader(_response.GetResponseStream)
                     ' Store response for error parsing
                     _serviceResponseRaw = _streamReader.ReadToEnd()
                 End Using
             End Using
 
             ' Store response for logging
-            _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+            _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
             ' Parse response
             Dim _serviceResponse As JObject = JObject.Parse(_serviceResponseRaw)
@@ -1920,15 +1919,15 @@ Public Class Pondi
             If Not ex.Response Is Nothing Then
 
                 ' Get response stream and create response reader
-                Using _responseReader As WebResponse = ex.Response
-                    Using _streamReader As New StreamReader(_responseReader.GetResponseStream)
+                Using _response As WebResponse = ex.Response
+                    Using _streamReader As New StreamReader(_response.GetResponseStream)
                         ' Store response for error parsing
                         _serviceResponseRaw = _streamReader.ReadToEnd()
                     End Using
                 End Using
 
                 ' Store response for logging
-                _logger.LogResponseMessage(_serviceUrl, _serviceResponseRaw)
+                _logger.LogResponseMessage(_requestUrl, _serviceResponseRaw)
 
                 ' Try parsing WebException
                 Try
