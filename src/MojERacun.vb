@@ -458,13 +458,13 @@ Public Class MojERacun
                 Dim fromDate As Date = Date.ParseExact(dateFrom, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
                 ' Day, month and year are reordered into ISO form. For example, "09.04.yyyy"
                 ' becomes "yyyy-04-09".
-                Dim date_formated As String = fromDate.ToString("yyyy-MM-dd")
-                postBody.Add(New JProperty("From", date_formated))
+                Dim formattedDate As String = fromDate.ToString("yyyy-MM-dd")
+                postBody.Add(New JProperty("From", formattedDate))
             End If
             If Not String.IsNullOrEmpty(dateTo) Then
                 Dim toDate As Date = Date.ParseExact(dateTo, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-                Dim date_formated As String = toDate.ToString("yyyy-MM-dd")
-                postBody.Add(New JProperty("To", date_formated))
+                Dim formattedDate As String = toDate.ToString("yyyy-MM-dd")
+                postBody.Add(New JProperty("To", formattedDate))
             End If
 
             Dim postData As String = postBody.ToString()
@@ -574,13 +574,13 @@ Public Class MojERacun
             If Not String.IsNullOrEmpty(invoiceNumber) Then postBody.Add(New JProperty("InvoiceNumber", invoiceNumber))
             If Not String.IsNullOrEmpty(dateFrom) Then
                 Dim fromDate As Date = Date.ParseExact(dateFrom, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-                Dim date_formated As String = fromDate.ToString("yyyy-MM-dd")
-                postBody.Add(New JProperty("From", date_formated))
+                Dim formattedDate As String = fromDate.ToString("yyyy-MM-dd")
+                postBody.Add(New JProperty("From", formattedDate))
             End If
             If Not String.IsNullOrEmpty(dateTo) Then
                 Dim toDate As Date = Date.ParseExact(dateTo, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-                Dim date_formated As String = toDate.ToString("yyyy-MM-dd")
-                postBody.Add(New JProperty("To", date_formated))
+                Dim formattedDate As String = toDate.ToString("yyyy-MM-dd")
+                postBody.Add(New JProperty("To", formattedDate))
             End If
 
             Dim postData As String = postBody.ToString()
@@ -870,13 +870,13 @@ Public Class MojERacun
             If Not String.IsNullOrEmpty(invoiceNumber) Then postBody.Add(New JProperty("InvoiceNumber", invoiceNumber))
             If Not String.IsNullOrEmpty(dateFrom) Then
                 Dim fromDate As Date = Date.ParseExact(dateFrom, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-                Dim date_formated As String = fromDate.ToString("yyyy-MM-dd")
-                postBody.Add(New JProperty("From", date_formated))
+                Dim formattedDate As String = fromDate.ToString("yyyy-MM-dd")
+                postBody.Add(New JProperty("From", formattedDate))
             End If
             If Not String.IsNullOrEmpty(dateTo) Then
                 Dim toDate As Date = Date.ParseExact(dateTo, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-                Dim date_formated As String = toDate.ToString("yyyy-MM-dd")
-                postBody.Add(New JProperty("To", date_formated))
+                Dim formattedDate As String = toDate.ToString("yyyy-MM-dd")
+                postBody.Add(New JProperty("To", formattedDate))
             End If
             ' ByUpdateDate is written only when True, as a JSON boolean. False is never sent;
             ' the field is simply absent from the body.
@@ -986,13 +986,13 @@ Public Class MojERacun
             If Not String.IsNullOrEmpty(invoiceNumber) Then postBody.Add(New JProperty("InvoiceNumber", invoiceNumber))
             If Not String.IsNullOrEmpty(dateFrom) Then
                 Dim fromDate As Date = Date.ParseExact(dateFrom, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-                Dim date_formated As String = fromDate.ToString("yyyy-MM-dd")
-                postBody.Add(New JProperty("From", date_formated))
+                Dim formattedDate As String = fromDate.ToString("yyyy-MM-dd")
+                postBody.Add(New JProperty("From", formattedDate))
             End If
             If Not String.IsNullOrEmpty(dateTo) Then
                 Dim toDate As Date = Date.ParseExact(dateTo, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-                Dim date_formated As String = toDate.ToString("yyyy-MM-dd")
-                postBody.Add(New JProperty("To", date_formated))
+                Dim formattedDate As String = toDate.ToString("yyyy-MM-dd")
+                postBody.Add(New JProperty("To", formattedDate))
             End If
             ' Same rule as the inbox variant: the field is present only when True.
             If byUpdateDate Then
@@ -1193,9 +1193,9 @@ Public Class MojERacun
             postBody.Add(New JProperty("ElectronicId", electronicId))
             ' A malformed payment date throws here, before any bytes are sent. The
             ' FormatException reaches the general Catch, not the WebException one.
-            Dim fromDate As Date = Date.ParseExact(paymentDate, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-            Dim date_formated As String = fromDate.ToString("yyyy-MM-dd")
-            postBody.Add(New JProperty("PaymentDate", date_formated))
+            Dim parsedDate As Date = Date.ParseExact(paymentDate, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
+            Dim formattedDate As String = parsedDate.ToString("yyyy-MM-dd")
+            postBody.Add(New JProperty("PaymentDate", formattedDate))
             ' paymentAmount is a Double, so it goes as a JSON number (125.5 is written as
             ' 125.5). MarkPaidWithoutElectronicID sends its amount as a JSON string instead.
             postBody.Add(New JProperty("PaymentAmount", paymentAmount))
@@ -1265,7 +1265,7 @@ Public Class MojERacun
     End Function
 
     '-------------------------------------------//---\\-------------------------------
-    '------------------------------------RQ03 MarkPaidWithoutElectronicID-----------
+    '------------------------------------MarkPaidWithoutElectronicID-----------
     '-------------------------------------------\___/-------------------------------
 
     ''' <summary>
@@ -1360,20 +1360,20 @@ Public Class MojERacun
             ' Parsing enforces dd.MM.yyyy for the fiscalization date as well. A mismatch
             ' throws before anything is sent, and the general Catch reports it as a
             ' communication error.
-            Dim fromDate As Date = Date.ParseExact(dateOfFiscalization, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-            Dim date_formated As String = fromDate.ToString("yyyy-MM-dd")
-            postBody.Add(New JProperty("dateOfFiscalization", date_formated))
+            Dim parsedDate As Date = Date.ParseExact(dateOfFiscalization, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
+            Dim formattedDate As String = parsedDate.ToString("yyyy-MM-dd")
+            postBody.Add(New JProperty("dateOfFiscalization", formattedDate))
             postBody.Add(New JProperty("InternalMark", internalMark))
-            ' fromDate and date_formated are reused for each date. Every reassignment must
+            ' parsedDate and formattedDate are reused for each date. Every reassignment must
             ' come before the Add that reads it, or the previous date would be sent.
-            fromDate = Date.ParseExact(issueDate, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-            date_formated = fromDate.ToString("yyyy-MM-dd")
-            postBody.Add(New JProperty("IssueDate", date_formated))
+            parsedDate = Date.ParseExact(issueDate, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
+            formattedDate = parsedDate.ToString("yyyy-MM-dd")
+            postBody.Add(New JProperty("IssueDate", formattedDate))
             postBody.Add(New JProperty("SenderIdentifierValue", senderIdentifierValue))
             postBody.Add(New JProperty("RecipientIdentifierValue", recipientIdentifierValue))
-            fromDate = Date.ParseExact(paymentDate, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-            date_formated = fromDate.ToString("yyyy-MM-dd")
-            postBody.Add(New JProperty("PaymentDate", date_formated))
+            parsedDate = Date.ParseExact(paymentDate, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
+            formattedDate = parsedDate.ToString("yyyy-MM-dd")
+            postBody.Add(New JProperty("PaymentDate", formattedDate))
             ' The amount is sent as a JSON string exactly as the caller formatted it, for
             ' example "125,50" stays "125,50"; no numeric conversion takes place.
             postBody.Add(New JProperty("PaymentAmount", paymentAmount))
@@ -1438,7 +1438,7 @@ Public Class MojERacun
     End Function
 
     '--------------------------------------------//---\\--------------------------------------------------
-    '------------------------------------------RQ04 Reject------------------------------------------------
+    '------------------------------------------Reject------------------------------------------------
     '-------------------------------------------\___/--------------------------------------------------
 
     ''' <summary>
@@ -1502,9 +1502,9 @@ Public Class MojERacun
             postBody.Add(New JProperty("ElectronicId", electronicId))
             ' The rejection date follows the same dd.MM.yyyy to yyyy-MM-dd conversion as the
             ' other calls. A mismatch throws before sending.
-            Dim fromDate As Date = Date.ParseExact(rejectionDate, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-            Dim date_formated As String = fromDate.ToString("yyyy-MM-dd")
-            postBody.Add(New JProperty("RejectionDate", date_formated))
+            Dim parsedDate As Date = Date.ParseExact(rejectionDate, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
+            Dim formattedDate As String = parsedDate.ToString("yyyy-MM-dd")
+            postBody.Add(New JProperty("RejectionDate", formattedDate))
             postBody.Add(New JProperty("RejectionReasonType", rejectionReasonType))
             postBody.Add(New JProperty("RejectionDescription", RejectionDescription))
 
@@ -1566,7 +1566,7 @@ Public Class MojERacun
     End Function
 
     '------------------------------------------------------//---\\----------------------------------------
-    ' ----------------------------------------------RQ04 RejectWithoutElectronicID-----------------------
+    ' ----------------------------------------------RejectWithoutElectronicID-----------------------
     '------------------------------------------------------\__/-----------------------------------------
 
     ''' <summary>
@@ -1664,18 +1664,18 @@ Public Class MojERacun
             postBody.Add(New JProperty("SoftwareId", _softwareId))
             ' As in MarkPaidWithoutElectronicID, parsing enforces the input format of the
             ' fiscalization date before the request is sent.
-            Dim fromDate As Date = Date.ParseExact(dateOfFiscalization, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-            Dim date_formated As String = fromDate.ToString("yyyy-MM-dd")
-            postBody.Add(New JProperty("dateOfFiscalization", date_formated))
+            Dim parsedDate As Date = Date.ParseExact(dateOfFiscalization, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
+            Dim formattedDate As String = parsedDate.ToString("yyyy-MM-dd")
+            postBody.Add(New JProperty("dateOfFiscalization", formattedDate))
             postBody.Add(New JProperty("InternalMark", internalMark))
-            fromDate = Date.ParseExact(issueDate, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-            date_formated = fromDate.ToString("yyyy-MM-dd")
-            postBody.Add(New JProperty("IssueDate", date_formated))
+            parsedDate = Date.ParseExact(issueDate, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
+            formattedDate = parsedDate.ToString("yyyy-MM-dd")
+            postBody.Add(New JProperty("IssueDate", formattedDate))
             postBody.Add(New JProperty("SenderIdentifierValue", senderIdentifierValue))
             postBody.Add(New JProperty("RecipientIdentifierValue", recipientIdentifierValue))
-            fromDate = Date.ParseExact(rejectionDate, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-            date_formated = fromDate.ToString("yyyy-MM-dd")
-            postBody.Add(New JProperty("RejectionDate", date_formated))
+            parsedDate = Date.ParseExact(rejectionDate, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
+            formattedDate = parsedDate.ToString("yyyy-MM-dd")
+            postBody.Add(New JProperty("RejectionDate", formattedDate))
             postBody.Add(New JProperty("RejectionReasonType", rejectionReasonType))
             ' This body names the field RejectionReasonDescription, while Reject sends
             ' RejectionDescription. The two request bodies differ in this one name.
@@ -1990,13 +1990,13 @@ Public Class MojERacun
             If Not String.IsNullOrEmpty(messageType) Then postBody.Add(New JProperty("messageType", messageType))
             If Not String.IsNullOrEmpty(dateFrom) Then
                 Dim fromDate As Date = Date.ParseExact(dateFrom, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-                Dim date_formated As String = fromDate.ToString("yyyy-MM-dd")
-                postBody.Add(New JProperty("dateFrom", date_formated))
+                Dim formattedDate As String = fromDate.ToString("yyyy-MM-dd")
+                postBody.Add(New JProperty("dateFrom", formattedDate))
             End If
             If Not String.IsNullOrEmpty(dateTo) Then
                 Dim toDate As Date = Date.ParseExact(dateTo, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-                Dim date_formated As String = toDate.ToString("yyyy-MM-dd")
-                postBody.Add(New JProperty("dateTo", date_formated))
+                Dim formattedDate As String = toDate.ToString("yyyy-MM-dd")
+                postBody.Add(New JProperty("dateTo", formattedDate))
             End If
             If Not String.IsNullOrEmpty(electronicId) Then postBody.Add(New JProperty("electronicId", electronicId))
             If Not String.IsNullOrEmpty(status) Then postBody.Add(New JProperty("status", status))
@@ -2112,13 +2112,13 @@ Public Class MojERacun
             If Not String.IsNullOrEmpty(messageType) Then postBody.Add(New JProperty("messageType", messageType))
             If Not String.IsNullOrEmpty(dateFrom) Then
                 Dim fromDate As Date = Date.ParseExact(dateFrom, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-                Dim date_formated As String = fromDate.ToString("yyyy-MM-dd")
-                postBody.Add(New JProperty("dateFrom", date_formated))
+                Dim formattedDate As String = fromDate.ToString("yyyy-MM-dd")
+                postBody.Add(New JProperty("dateFrom", formattedDate))
             End If
             If Not String.IsNullOrEmpty(dateTo) Then
                 Dim toDate As Date = Date.ParseExact(dateTo, "dd.MM.yyyy", Globalization.DateTimeFormatInfo.InvariantInfo)
-                Dim date_formated As String = toDate.ToString("yyyy-MM-dd")
-                postBody.Add(New JProperty("dateTo", date_formated))
+                Dim formattedDate As String = toDate.ToString("yyyy-MM-dd")
+                postBody.Add(New JProperty("dateTo", formattedDate))
             End If
             If Not String.IsNullOrEmpty(electronicId) Then postBody.Add(New JProperty("electronicId", electronicId))
             If Not String.IsNullOrEmpty(status) Then postBody.Add(New JProperty("status", status))
