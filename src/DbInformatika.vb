@@ -483,17 +483,17 @@ Public Class DbInformatika
             ' provjeri da li je datum unesen
             If Not String.IsNullOrEmpty(dateFrom) Then
                 Dim temporaryDateFrom As DateTime = DateTime.ParseExact(dateFrom, "dd.MM.yyyy", DateTimeFormatInfo.InvariantInfo)
-                Dim uniqueDateFrom = temporaryDateFrom.ToString("yyyy-MM-dd")
+                Dim formattedDateFrom = temporaryDateFrom.ToString("yyyy-MM-dd")
 
-                requestBody.Add(New JProperty("dateFrom", uniqueDateFrom))
+                requestBody.Add(New JProperty("dateFrom", formattedDateFrom))
             End If
 
             ' provjeri da li je datum unesen
             If Not String.IsNullOrEmpty(dateTo) Then
                 Dim temporaryDateTo As DateTime = DateTime.ParseExact(dateTo, "dd.MM.yyyy", DateTimeFormatInfo.InvariantInfo)
-                Dim uniqueDateTo = temporaryDateTo.ToString("yyyy-MM-dd")
+                Dim formattedDateTo = temporaryDateTo.ToString("yyyy-MM-dd")
 
-                requestBody.Add(New JProperty("dateTo", uniqueDateTo))
+                requestBody.Add(New JProperty("dateTo", formattedDateTo))
             End If
 
             If Not String.IsNullOrEmpty(uniqueIdFrom) Then
@@ -1044,17 +1044,17 @@ Public Class DbInformatika
             ' provjeri da li je datum unesen
             If Not String.IsNullOrEmpty(dateFrom) Then
                 Dim temporaryDateFrom As DateTime = DateTime.ParseExact(dateFrom, "dd.MM.yyyy", DateTimeFormatInfo.InvariantInfo)
-                Dim uniqueDateFrom = temporaryDateFrom.ToString("yyyy-MM-dd")
+                Dim formattedDateFrom = temporaryDateFrom.ToString("yyyy-MM-dd")
 
-                requestBody.Add(New JProperty("dateFrom", uniqueDateFrom))
+                requestBody.Add(New JProperty("dateFrom", formattedDateFrom))
             End If
 
             ' provjeri da li je datum unesen
             If Not String.IsNullOrEmpty(dateTo) Then
                 Dim temporaryDateTo As DateTime = DateTime.ParseExact(dateTo, "dd.MM.yyyy", DateTimeFormatInfo.InvariantInfo)
-                Dim uniqueDateTo = temporaryDateTo.ToString("yyyy-MM-dd")
+                Dim formattedDateTo = temporaryDateTo.ToString("yyyy-MM-dd")
 
-                requestBody.Add(New JProperty("dateTo", uniqueDateTo))
+                requestBody.Add(New JProperty("dateTo", formattedDateTo))
             End If
 
             If Not String.IsNullOrEmpty(uniqueIdFrom) Then
@@ -1625,9 +1625,9 @@ Public Class DbInformatika
             requestBody.Add(New JProperty("guid", invoiceGuid))
 
             Dim temporaryDate As DateTime = DateTime.ParseExact(paymentDate, "dd.MM.yyyy", DateTimeFormatInfo.InvariantInfo)
-            Dim uniqueDate = temporaryDate.ToString("yyyy-MM-dd")
+            Dim formattedPaymentDate = temporaryDate.ToString("yyyy-MM-dd")
 
-            requestBody.Add(New JProperty("paymentDate", uniqueDate))
+            requestBody.Add(New JProperty("paymentDate", formattedPaymentDate))
 
             requestBody.Add(New JProperty("paymentAmount", paymentAmount))
 
