@@ -1189,11 +1189,9 @@ Public Class Fina
             Return False
         End If
 
-        ' VB's = is left-associative, so this reads (IsNullOrEmpty(dateFrom) =
-        ' IsNullOrEmpty(dateTo)) = False. It is True exactly when one date is given without the
-        ' other. Example: dateFrom set and dateTo empty gives (False = True) = False, which is
-        ' True, so the call is refused. Both set, or both empty, passes.
-        If String.IsNullOrEmpty(dateFrom) = String.IsNullOrEmpty(dateTo) = False Then
+        ' The call is refused when exactly one of dateFrom and dateTo is given. Both set, or both
+        ' empty, passes.
+        If String.IsNullOrEmpty(dateFrom) <> String.IsNullOrEmpty(dateTo) Then
             _errorMessage = "GREŠKA: Neispravan raspon datuma za dohvat liste računa!"
             _logger.AppendLogMessage(_errorMessage)
             Return False
@@ -1255,9 +1253,9 @@ Public Class Fina
         ' InvoiceStatus.
         If Not String.IsNullOrEmpty(invoiceStatusCode) Then
             Dim invoiceStatusElement = xmlRequest.CreateElement("v01", "InvoiceStatus", "http://fina.hr/eracun/b2b/invoicewebservicecomponents/v0.1")
-            Dim statusCodeELement = xmlRequest.CreateElement("v01", "StatusCode", "http://fina.hr/eracun/b2b/invoicewebservicecomponents/v0.1")
-            statusCodeELement.InnerText = invoiceStatusCode
-            invoiceStatusElement.AppendChild(statusCodeELement)
+            Dim statusCodeElement = xmlRequest.CreateElement("v01", "StatusCode", "http://fina.hr/eracun/b2b/invoicewebservicecomponents/v0.1")
+            statusCodeElement.InnerText = invoiceStatusCode
+            invoiceStatusElement.AppendChild(statusCodeElement)
             filterElement.AppendChild(invoiceStatusElement)
         End If
 
@@ -1269,12 +1267,10 @@ Public Class Fina
 
             'Format datuma se pretvara u format koji zahtjeva Fina(yyyy-MM-dd)
             Dim dateFromOld As Date = Date.ParseExact(dateFrom, "dd.MM.yyyy", System.Globalization.DateTimeFormatInfo.InvariantInfo)
-            Dim dateFromNew As String = dateFromOld.ToString("yyyy-MM-dd")
-            fromElement.InnerText = dateFromNew
+            fromElement.InnerText = dateFromOld.ToString("yyyy-MM-dd")
 
             Dim dateToOld As Date = Date.ParseExact(dateTo, "dd.MM.yyyy", System.Globalization.DateTimeFormatInfo.InvariantInfo)
-            Dim dateToNew As String = dateToOld.ToString("yyyy-MM-dd")
-            toElement.InnerText = dateToNew
+            toElement.InnerText = dateToOld.ToString("yyyy-MM-dd")
 
             dateRangeElement.AppendChild(fromElement)
             dateRangeElement.AppendChild(toElement)
@@ -1613,12 +1609,12 @@ Public Class Fina
 
         ' The template must contain v01:InvoiceStatus. CodeReason and then Note are appended after
         ' what it already holds, so CodeReason always precedes Note.
-        Dim invoiceStatusELement = CType(xmlRequest.GetElementsByTagName("v01:InvoiceStatus").Item(0), XmlElement)
+        Dim invoiceStatusElement = CType(xmlRequest.GetElementsByTagName("v01:InvoiceStatus").Item(0), XmlElement)
 
         If Not String.IsNullOrEmpty(codeReason) Then
             Dim codeReasonElement = xmlRequest.CreateElement("v01", "CodeReason", "http://fina.hr/eracun/b2b/invoicewebservicecomponents/v0.1")
             codeReasonElement.InnerText = codeReason
-            invoiceStatusELement.AppendChild(codeReasonElement)
+            invoiceStatusElement.AppendChild(codeReasonElement)
         End If
 
         If Not String.IsNullOrEmpty(note) Then
@@ -1626,7 +1622,7 @@ Public Class Fina
             ' InnerText escapes XML special characters, so free text in note is sent as text, not
             ' markup.
             noteElement.InnerText = note
-            invoiceStatusELement.AppendChild(noteElement)
+            invoiceStatusElement.AppendChild(noteElement)
         End If
 
         ' ---------------------------------------------------------------
@@ -1742,9 +1738,9 @@ Public Class Fina
             Return False
         End If
 
-        ' Same left-associative comparison as in the incoming list. The call is refused when
-        ' exactly one of dateFrom and dateTo is given.
-        If String.IsNullOrEmpty(dateFrom) = String.IsNullOrEmpty(dateTo) = False Then
+        ' As in the incoming list, the call is refused when exactly one of dateFrom and dateTo is
+        ' given.
+        If String.IsNullOrEmpty(dateFrom) <> String.IsNullOrEmpty(dateTo) Then
             _errorMessage = "GREŠKA: Neispravan raspon datuma za dohvat liste računa!"
             _logger.AppendLogMessage(_errorMessage)
             Return False
@@ -1803,9 +1799,9 @@ Public Class Fina
         ' Added only for a non-empty code, placed before any DateRange.
         If Not String.IsNullOrEmpty(invoiceStatusCode) Then
             Dim invoiceStatusElement = xmlRequest.CreateElement("v01", "InvoiceStatus", "http://fina.hr/eracun/b2b/invoicewebservicecomponents/v0.1")
-            Dim statusCodeELement = xmlRequest.CreateElement("v01", "StatusCode", "http://fina.hr/eracun/b2b/invoicewebservicecomponents/v0.1")
-            statusCodeELement.InnerText = invoiceStatusCode
-            invoiceStatusElement.AppendChild(statusCodeELement)
+            Dim statusCodeElement = xmlRequest.CreateElement("v01", "StatusCode", "http://fina.hr/eracun/b2b/invoicewebservicecomponents/v0.1")
+            statusCodeElement.InnerText = invoiceStatusCode
+            invoiceStatusElement.AppendChild(statusCodeElement)
             filterElement.AppendChild(invoiceStatusElement)
         End If
 
@@ -1816,12 +1812,10 @@ Public Class Fina
 
             'Format datuma se pretvara u format koji zahtjeva Fina(yyyy-MM-dd)
             Dim dateFromOld As Date = Date.ParseExact(dateFrom, "dd.MM.yyyy", System.Globalization.DateTimeFormatInfo.InvariantInfo)
-            Dim dateFromNew As String = dateFromOld.ToString("yyyy-MM-dd")
-            fromElement.InnerText = dateFromNew
+            fromElement.InnerText = dateFromOld.ToString("yyyy-MM-dd")
 
             Dim dateToOld As Date = Date.ParseExact(dateTo, "dd.MM.yyyy", System.Globalization.DateTimeFormatInfo.InvariantInfo)
-            Dim dateToNew As String = dateToOld.ToString("yyyy-MM-dd")
-            toElement.InnerText = dateToNew
+            toElement.InnerText = dateToOld.ToString("yyyy-MM-dd")
 
             dateRangeElement.AppendChild(fromElement)
             dateRangeElement.AppendChild(toElement)
@@ -2103,10 +2097,9 @@ Public Class Fina
             Return False
         End If
 
-        ' Same left-associative pattern. supplierInvoiceID and invoiceYear must come together or
-        ' not at all. With only invoiceID given, both are empty and the check passes.
-        ' supplierInvoiceID without a year fails.
-        If String.IsNullOrEmpty(supplierInvoiceID) = String.IsNullOrEmpty(invoiceYear) = False Then
+        ' supplierInvoiceID and invoiceYear must come together or not at all. With only invoiceID
+        ' given, both are empty and the check passes. supplierInvoiceID without a year fails.
+        If String.IsNullOrEmpty(supplierInvoiceID) <> String.IsNullOrEmpty(invoiceYear) Then
             _errorMessage = "GREŠKA: Potrebna su oba parametra: supplierInvoiceID i invoiceYear!"
             _logger.AppendLogMessage(_errorMessage)
             Return False
@@ -2198,14 +2191,14 @@ Public Class Fina
             ' Appending would place it after them.
             b2bOutgoingInvoiceStatusElement.PrependChild(finaInvoiceElement)
         Else
-            Dim supplierInvoiceELement = xmlRequest.CreateElement("v0", "SupplierInvoice", "http://fina.hr/eracun/b2b/ChangeB2BOutgoingInvoiceStatus/v0.1")
-            Dim supplierInvoiceIDELement = xmlRequest.CreateElement("v0", "SupplierInvoiceID", "http://fina.hr/eracun/b2b/ChangeB2BOutgoingInvoiceStatus/v0.1")
+            Dim supplierInvoiceElement = xmlRequest.CreateElement("v0", "SupplierInvoice", "http://fina.hr/eracun/b2b/ChangeB2BOutgoingInvoiceStatus/v0.1")
+            Dim supplierInvoiceIDElement = xmlRequest.CreateElement("v0", "SupplierInvoiceID", "http://fina.hr/eracun/b2b/ChangeB2BOutgoingInvoiceStatus/v0.1")
             Dim invoiceYearElement = xmlRequest.CreateElement("v0", "InvoiceYear", "http://fina.hr/eracun/b2b/ChangeB2BOutgoingInvoiceStatus/v0.1")
-            supplierInvoiceIDELement.InnerText = supplierInvoiceID
+            supplierInvoiceIDElement.InnerText = supplierInvoiceID
             invoiceYearElement.InnerText = invoiceYear
-            supplierInvoiceELement.AppendChild(supplierInvoiceIDELement)
-            supplierInvoiceELement.AppendChild(invoiceYearElement)
-            b2bOutgoingInvoiceStatusElement.PrependChild(supplierInvoiceELement)
+            supplierInvoiceElement.AppendChild(supplierInvoiceIDElement)
+            supplierInvoiceElement.AppendChild(invoiceYearElement)
+            b2bOutgoingInvoiceStatusElement.PrependChild(supplierInvoiceElement)
         End If
 
         ' StatusCode, PayedDate, PayedAmount and PaymentMeansCode are fixed elements of the
@@ -2216,8 +2209,7 @@ Public Class Fina
         ' ParseExact throw FormatException. This line is outside both Try blocks, so that
         ' exception reaches the caller instead of setting ErrorMessage.
         Dim payedDateTime As Date = Date.ParseExact(payedDate, "dd.MM.yyyy", System.Globalization.DateTimeFormatInfo.InvariantInfo)
-        Dim payedDateNew As String = payedDateTime.ToString("yyyy-MM-dd")
-        xmlRequest.GetElementsByTagName("v01:PayedDate").Item(0).InnerText = payedDateNew
+        xmlRequest.GetElementsByTagName("v01:PayedDate").Item(0).InnerText = payedDateTime.ToString("yyyy-MM-dd")
 
         ' Format "F" with the invariant culture gives a dot as decimal separator, no group
         ' separators, and two decimals, rounding the rest. Examples: 1234.5 becomes "1234.50",
